@@ -38,9 +38,9 @@ Public Class Main
             strBuf = Split(Command(), "|")
             strPath = strBuf(0)
             strTargetProcessIDText = strBuf(4)
-            strFileName = strPath.Substring(strPath.LastIndexOf("\") + 1)
+            strFileName = Path.GetFileName(strPath)
             strDirName = strPath.Replace(strFileName, "")
-            strDownloadDirName = strDirName & "Download\"
+            strDownloadDirName = strDirName & "Download" & Path.DirectorySeparatorChar
             If Directory.Exists(strDownloadDirName) Then Directory.Delete(strDownloadDirName, True)
             Directory.CreateDirectory(strDownloadDirName)
             Me.Text = Application.ProductName & ": " & strFileName
@@ -92,7 +92,11 @@ Public Class Main
                 objProcess = Process.GetProcessById(strTargetProcessIDText)
 
                 objProcess.CloseMainWindow()
-                objProcess.WaitForExit(60000)
+                ' Mono does not wait on a process it did not start, so this polls for up to 60 s.
+                For i = 1 To 600
+                    If objProcess.WaitForExit(100) Then Exit For
+                    Threading.Thread.Sleep(100)
+                Next i
                 If Not objProcess.HasExited Then
                     Me.Close()
                     Exit Sub
