@@ -10,7 +10,8 @@ if [ "$1" != "--tests" ]; then
 fi
 RUNNER=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 : > test-results.txt
-for tests in 001_Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll; do
+for tests in 001_Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \
+             002_ViterbiEncoderLibrary/tests/bin/Debug/net48/ViterbiEncoderLibrary.Tests.dll; do
     mono "$RUNNER" "$tests" -noshadow -parallel none | tee -a test-results.txt || true
 done
 awk '/Total: [0-9]+, Errors:/ { gsub(",", ""); for (i = 1; i <= NF; i++) { if ($i == "Total:") t += $(i+1); if ($i == "Errors:" || $i == "Failed:") f += $(i+1); if ($i == "Skipped:") s += $(i+1) } }

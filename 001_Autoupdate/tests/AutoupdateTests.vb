@@ -23,6 +23,7 @@ Public Class FtpServerFixture
                 If Now.Subtract(dtmStart).TotalSeconds > 20 Then Throw
             End Try
         Loop
+        If objServer.HasExited Then Throw New InvalidOperationException("The FTP server did not start (is port 8777 taken?)")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
