@@ -645,7 +645,7 @@ Public Class ExpressDatabase
 
     End Sub
 
-    Public ReadOnly Property GetFolder(ByVal strFolderName As String) As List(Of RegisterEntry)
+    Public ReadOnly Property Directory(ByVal strFolderName As String) As List(Of RegisterEntry)
         Get
             Dim lstRows As New List(Of RegisterEntry)
             SyncLock (Globals.objDatabaseLock)

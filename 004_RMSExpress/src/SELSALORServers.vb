@@ -51,6 +51,10 @@ Public Class SELSALORServers
         CMSSites(4) = "Washington.Tortatra.org"
         CMSSites(5) = "Wien.Tortatra.org"
 
+        ' Read before the probe thread starts, so no probe goes to the fixed addresses above when
+        ' the setting is on.
+        blnUseExternalDNS = objSavedProperties.GetBoolean("Telnet", "Use External DNS", False)
+
 
         thrCycle = New Threading.Thread(New Threading.ThreadStart(AddressOf Me.Cycle))
         thrCycle.Priority = Threading.ThreadPriority.BelowNormal
