@@ -67,7 +67,7 @@ Public Class Attachments
                 Exit Sub
             End Try
 
-            Dim strTempFile() As String = dlgAttachment.FileName.Split("\"c)
+            Dim strTempFile() As String = dlgAttachment.FileName.Split("\"c, "/"c)
             Dim Attachment As String = strTempFile(strTempFile.Length - 1)
 
             Dim Image As New Attachment
@@ -114,7 +114,7 @@ Public Class Attachments
                 fishwrite.Close()
 
                 'Program to execute this attachment
-                System.Diagnostics.Process.Start(strTempPath)
+                OpenWithAssociatedProgram(strTempPath)
             Catch
                 'No program to execute this attached found, open with notepad...
                 Try

@@ -140,7 +140,7 @@ Public Module Globals
         If objMatch.Success AndAlso Date.TryParse(objMatch.Groups(1).Value, CultureInfo.InvariantCulture, DateTimeStyles.None, dttResult) Then
             If objMatch.Groups(3).Success Then
                 Dim intZone As Integer = CInt(objMatch.Groups(3).Value)
-                dttResult = dttResult.AddMinutes(-(intZone \ 100 * 60 + intZone Mod 100))
+                dttResult = dttResult.AddMinutes(-((intZone \ 100) * 60 + intZone Mod 100))
             End If
             Return dttResult
         End If
@@ -161,6 +161,19 @@ Public Module Globals
     Public Function KHzToHz(ByVal strKHz As String) As Integer
         Return CInt(Val(strKHz) * 1000)
     End Function
+
+    ''' <summary>
+    ''' Opens a file with the program associated with it. Mono on Linux does not do that for
+    ''' Process.Start(file), so there the desktop's xdg-open is asked, with the program's "\"
+    ''' separators (MONO_IOMAP) made "/" for it.
+    ''' </summary>
+    Public Sub OpenWithAssociatedProgram(ByVal strFile As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", """" & strFile.Replace("\"c, "/"c) & """")
+        Else
+            Process.Start(strFile)
+        End If
+    End Sub
 
 End Module
 

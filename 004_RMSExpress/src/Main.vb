@@ -490,7 +490,7 @@ Public Class Main
             If eFileDlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Try
                     'Open the selected file with its associated program
-                    Process.Start(eFileDlg.FileName)
+                    OpenWithAssociatedProgram(eFileDlg.FileName)
                 Catch
                     MsgBox(Err.Description, MsgBoxStyle.Information)
                 End Try

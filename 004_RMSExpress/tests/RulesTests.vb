@@ -1,0 +1,160 @@
+''' <summary>
+''' The rules the message center rests on, through the program's own classes on a data folder of
+''' the test's own.
+''' </summary>
+Public Class RulesTests
+
+    Private ReadOnly strFolder As String = Path.Combine(Path.GetTempPath, "rms-" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
+
+    Public Sub New()
+        For Each strSub As String In {"Data", "Messages", "Logs"}
+            Directory.CreateDirectory(strFolder & strSub)
+        Next
+        strExecutionDirectory = strFolder
+        strDataDirectory = strFolder & "Data" & Path.DirectorySeparatorChar
+        strMessagesDirectory = strFolder & "Messages" & Path.DirectorySeparatorChar
+        strLogsDirectory = strFolder & "Logs" & Path.DirectorySeparatorChar
+        objExpressDatabase = New ExpressDatabase
+    End Sub
+
+    Private Function NewMessage(ByVal strSubject As String, ByVal enmPrecedence As MessagePrecedence, ByVal strBody As String, ParamArray ByVal strTo() As String) As RMS_Express.Message
+        Dim objMessage As New RMS_Express.Message
+        objMessage.Sender = "W1TST"
+        objMessage.Source = "W1TST"
+        For Each strAddress As String In strTo
+            objMessage.AddAddress(strAddress)
+        Next
+        objMessage.Subject = strSubject
+        objMessage.Body = strBody
+        objMessage.Precedence = enmPrecedence
+        objMessage.MessageDate = Date.UtcNow
+        Return objMessage
+    End Function
+
+    <Fact>
+    Public Sub RegisterDestinationsAndMidsSeenAreWrittenAndReadBack()
+        Dim objFirst As RMS_Express.Message = NewMessage("One", MessagePrecedence.enmBasic, "first", "K2ABC", "n0call@example.org")
+        objFirst.AddAddress("W3XYZ", True)
+        Dim objSecond As RMS_Express.Message = NewMessage("Two", MessagePrecedence.enmBasic, "second", "K2ABC")
+        objExpressDatabase.SaveMessage(objFirst, "Outbox")
+        objExpressDatabase.SaveMessage(objSecond, "Outbox")
+
+        Assert.All(File.ReadAllLines(strDataDirectory & "Registry.txt"), Sub(l) Assert.Equal(9, l.Split(ChrW(1)).Length))
+        Assert.Equal(4, File.ReadAllLines(strDataDirectory & "Destinations.txt").Length)
+        Assert.True(File.Exists(strMessagesDirectory & objFirst.MessageId & ".mime"))
+
+        objExpressDatabase.ChangeFolder(objFirst.MessageId, "Sent Items")
+        objExpressDatabase.Delivered(objFirst.MessageId, "K2ABC-10", "K2ABC")
+        objExpressDatabase.RemoveMessage(objSecond.MessageId)
+
+        ' A new instance knows only what the files hold.
+        objExpressDatabase = New ExpressDatabase
+        Assert.Equal({objFirst.MessageId}, objExpressDatabase.Directory("sent items").Select(Function(r) r.MessageId).ToArray)
+        Assert.Empty(objExpressDatabase.Directory("Outbox"))
+        Assert.Equal("Destination / Forwarded To" & vbCrLf & "K2ABC / K2ABC-10" & vbCrLf & "n0call@example.org / <Pending>" & vbCrLf & "W3XYZ / <Pending>" & vbCrLf,
+                     objExpressDatabase.GetForwardedToList(objFirst.MessageId))
+        Assert.True(objExpressDatabase.IsMidSeen(objSecond.MessageId))
+        Assert.Equal("", objExpressDatabase.GetMime(objSecond.MessageId))
+        Assert.DoesNotContain(objSecond.MessageId, File.ReadAllText(strDataDirectory & "Destinations.txt"))
+
+        ' Deleted Items older than 30 days are purged when the database opens.
+        File.AppendAllText(strDataDirectory & "Registry.txt", String.Join(ChrW(1), {"OLDMID", FormatDate(Date.UtcNow.AddDays(-31)), "K2ABC", "", "0", "False", "100", "Old", "Deleted Items"}) & vbCrLf)
+        objExpressDatabase = New ExpressDatabase
+        Assert.Equal("", objExpressDatabase.GetRegisterEntry("OLDMID").MessageId)
+        Assert.Equal(objFirst.MessageId, objExpressDatabase.GetRegisterEntry(objFirst.MessageId).MessageId)
+    End Sub
+
+    <Fact>
+    Public Sub TheOutboxIsOrderedByPrecedenceThenSize()
+        Dim objLongRoutine As RMS_Express.Message = NewMessage("Long routine", MessagePrecedence.enmRoutine, New String("x"c, 3000), "K2ABC")
+        Dim objFlash As RMS_Express.Message = NewMessage("Flash", MessagePrecedence.enmFlash, New String("y"c, 5000), "K2ABC")
+        Dim objShortRoutine As RMS_Express.Message = NewMessage("Short routine", MessagePrecedence.enmRoutine, "short", "K2ABC")
+        Dim objBasic As RMS_Express.Message = NewMessage("Basic", MessagePrecedence.enmBasic, "short", "K2ABC")
+        For Each objMessage In {objLongRoutine, objBasic, objFlash, objShortRoutine}
+            objExpressDatabase.SaveMessage(objMessage, "Outbox")
+        Next
+        objExpressDatabase.SaveMessage(NewMessage("Draft", MessagePrecedence.enmFlash, "", "K2ABC"), "Drafts")
+
+        Assert.Equal({objFlash.MessageId, objShortRoutine.MessageId, objLongRoutine.MessageId, objBasic.MessageId},
+                     CType(GetType(ExpressDatabase).GetMethod("GetOutboxMessageIDList", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(objExpressDatabase, Nothing), SortedList(Of String, String)).Values.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub MimeRoundTripsAddressesFoldedOverLinesAndAttachments()
+        Dim objMessage As RMS_Express.Message = NewMessage("Folded", MessagePrecedence.enmBasic, "Line one" & vbCrLf & "Line two", "K2ABC", "n0call@example.org", "W3XYZ")
+        objMessage.AddAddress("KB4Q", True)
+        objMessage.AddAddress("ops@example.net", True)
+        Dim bytBinary(299) As Byte
+        For intIndex As Integer = 0 To 299
+            bytBinary(intIndex) = CByte(intIndex Mod 256)
+        Next
+        For Each objFile In {("notes.txt", GetBytes("plain text")), ("data.bin", bytBinary)}
+            Dim objAttachment As Attachment
+            objAttachment.FileName = objFile.Item1
+            objAttachment.Image = objFile.Item2
+            objMessage.Attachments.Add(objAttachment)
+        Next
+        Assert.True(objMessage.EncodeMime())
+        Assert.Contains("To: K2ABC@winlink.org," & vbCrLf & " n0call@example.org," & vbCrLf & " W3XYZ@winlink.org" & vbCrLf, objMessage.Mime)
+
+        Dim objRead As New RMS_Express.Message
+        objRead.Mime = objMessage.Mime
+        Assert.True(objRead.DecodeMime())
+        Assert.Equal({"K2ABC", "n0call@example.org", "W3XYZ"}, objRead.ToAddresses.ToArray)
+        Assert.Equal({"KB4Q", "ops@example.net"}, objRead.CcAddresses.ToArray)
+        Assert.Equal(objMessage.MessageId, objRead.MessageId)
+        Assert.Equal("W1TST", objRead.Sender)
+        Assert.Equal("Folded", objRead.Subject)
+        Assert.Equal("Line one" & vbCrLf & "Line two", objRead.Body)
+        Assert.Equal(objMessage.MessageDate.ToString("yyyy/MM/dd HH:mm:ss"), objRead.MessageDate.ToString("yyyy/MM/dd HH:mm:ss"))
+        Assert.Equal({"notes.txt", "data.bin"}, objRead.Attachments.Select(Function(a) a.FileName).ToArray)
+        Assert.Equal(bytBinary, objRead.Attachments(1).Image)
+    End Sub
+
+    <Fact>
+    Public Sub SavedPropertiesGiveDefaultsAndKeepEveryWrite()
+        Dim objProperties As New SavedProperties(strFolder)
+        Assert.Equal(600, objProperties.GetInteger("Main Form", "Height", 600))
+        Assert.True(objProperties.GetBoolean("Winmor", "CW ID", True))
+        objProperties.WriteInteger("Main Form", "Height", 480)
+        objProperties.WriteString("Home", "Remote Callsign", "K1RMS")
+        objProperties.WriteString("Winmor", "Modulation Mode", "not a number")
+        objProperties.WriteBoolean("Telnet", "Use RMS Relay", True)
+
+        ' Another instance reads the file as each write left it.
+        Dim objReread As New SavedProperties(strFolder)
+        Assert.Equal(480, objReread.GetInteger("main form", "HEIGHT", 600))
+        Assert.True(objReread.GetBoolean("Telnet", "Use RMS Relay", False))
+        Assert.Equal(7, objReread.GetInteger("Winmor", "Modulation Mode", 7))
+        objReread.DeleteKey("Home")
+        Assert.Equal("gone", New SavedProperties(strFolder).GetString("Home", "Remote Callsign", "gone"))
+    End Sub
+
+    <Fact>
+    Public Sub AddressesAreCheckedAsCallsignsOrTacticalAndInternetAddresses()
+        For Each strCallsign As String In {"W1AW", "K2ABC-10", "VE3XYZ", "2E0ABC", "AAR1AB"}
+            Assert.True(IsValidRadioCallsign(strCallsign), strCallsign)
+        Next
+        For Each strBad As String In {"", "W1", "ABCDEF", "K2ABC-16", "n0call@example.org"}
+            Assert.False(IsValidRadioCallsign(strBad), strBad)
+        Next
+        Assert.True(IsTacticalAddress("n0call@example.org"))
+        Assert.True(IsTacticalAddress("EOC-NORTH"))
+        Assert.False(IsTacticalAddress("K2ABC"))
+        Assert.False(IsTacticalAddress("a b@c"))
+        Assert.True(IsMARSCallsign("AAR1AB"))
+        Assert.False(IsMARSCallsign("AA1AB"))
+    End Sub
+
+    <Fact>
+    Public Sub DatesRoundTripThroughTheirTextForms()
+        Dim dttDate As New Date(2026, 3, 7, 14, 5, 9)
+        Assert.Equal("Sat, 07 Mar 2026 14:05:09 -0000", DateToRFC822Date(dttDate))
+        Assert.Equal(dttDate, RFC822DateToDate(DateToRFC822Date(dttDate)))
+        Assert.Equal(New Date(2026, 3, 7, 16, 5, 9), RFC822DateToDate("7 Mar 2026 14:05:09 -0200"))
+        Assert.Equal("2006/10/03 17:08", ReformatDate("06/10/03 17:08"))
+        Assert.Equal("2006/10/03 17:08", ReformatDate("2006/10/03 17:08"))
+        Assert.Equal(New Date(2026, 3, 7, 14, 5, 0), CDate(FormatDate(dttDate)))
+    End Sub
+
+End Class
