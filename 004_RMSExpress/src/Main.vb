@@ -685,7 +685,7 @@ Public Class Main
         If Globals.blnTelnetAutoforward = True Then
             If dttLastTelnetAutoforward < Now.AddMinutes(-Globals.intTelnetAutoforwardInterval) Then
                 dttLastTelnetAutoforward = Now
-                If dlgTelnet Is Nothing Then
+                If dlgTelnet Is Nothing OrElse dlgTelnet.IsDisposed Then
                     Globals.blnTelnetAutoforwardInProgress = True
                     lblStatus.Text = "Telnet session open"
                     dlgTelnet = New Telnet

@@ -64,7 +64,7 @@ Public Class Telnet
     ''' <summary>
     ''' On False no ";PR:" line is sent. On True the reply is built from intPassword.
     ''' </summary>
-    Public Declare Ansi Function CHALLENGED_PASSWORD Lib "VBSUPPORT.DLL" (ByRef strChallengePhrase As String, ByRef strPassword As String, ByRef intPassword As UInt32) As Boolean
+    Public Declare Ansi Function CHALLENGED_PASSWORD Lib "VBSUPPORT.DLL" (ByVal strChallengePhrase As String, ByVal strPassword As String, ByRef intPassword As UInt32) As Boolean
 
     Private Sub B2Acceptance(ByVal strText As String)
         ' Parses an FS message - see SELSALOR User Requests for FBB.doc

@@ -68,7 +68,7 @@ Public Class Winmor
     Private strSelectedRMSSites() As String
     Private sbdData As New StringBuilder
 
-    Public Declare Ansi Function CHALLENGED_PASSWORD Lib "VBSUPPORT.DLL" (ByRef strChallengePhrase As String, ByRef strPassword As String, ByRef intPassword As UInteger) As Boolean
+    Public Declare Ansi Function CHALLENGED_PASSWORD Lib "VBSUPPORT.DLL" (ByVal strChallengePhrase As String, ByVal strPassword As String, ByRef intPassword As UInteger) As Boolean
 
     Private Sub B2Acceptance(ByVal strText As String)
 

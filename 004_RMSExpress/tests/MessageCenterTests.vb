@@ -4,9 +4,8 @@ Imports System.Reflection
 ''' The message center's jobs, worked in the running program through its own windows. The tests
 ''' run in order and build on each other's messages, as a user's session does.
 ''' </summary>
-<TestCaseOrderer("RMSExpress.Tests.ByName", "RMSExpress.Tests")>
+<TestCaseOrderer("RMSExpress.Tests.ByName", "RMSExpress.Tests"), Collection("Program")>
 Public Class MessageCenterTests
-    Implements IClassFixture(Of RunningProgram)
 
     Private ReadOnly objProgram As RunningProgram
     Private ReadOnly frmMain As Main

@@ -120,6 +120,12 @@ Public Module ProgramDriver
 
 End Module
 
+''' <summary>The test classes that work the running program share it: it is started once a test run.</summary>
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of RunningProgram)
+End Class
+
 ''' <summary>
 ''' The program itself, started once through its own entry point (the application framework makes
 ''' Main the main form) on a thread of its own, from the folder the tests run in, with a settings

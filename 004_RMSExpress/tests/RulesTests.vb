@@ -157,4 +157,65 @@ Public Class RulesTests
         Assert.Equal(New Date(2026, 3, 7, 14, 5, 0), CDate(FormatDate(dttDate)))
     End Sub
 
+    Private Function WithAttachment() As RMS_Express.Message
+        Dim objMessage As RMS_Express.Message = NewMessage("Binary run", MessagePrecedence.enmBasic, "Body text" & vbCrLf & "second line", "K2ABC", "n0call@example.org")
+        Dim objAttachment As Attachment
+        objAttachment.FileName = "photo.jpg"
+        objAttachment.Image = Enumerable.Range(0, 2000).Select(Function(i) CByte((i * 7) Mod 256)).ToArray
+        objMessage.Attachments.Add(objAttachment)
+        Return objMessage
+    End Function
+
+    Private Function Feed(ByVal objMessage As RMS_Express.Message, ByVal bytFrame() As Byte) As List(Of Integer)
+        Return bytFrame.Select(Function(b) objMessage.B2BinaryInput(b)).ToList
+    End Function
+
+    <Fact>
+    Public Sub AB2MessageIsFramedCompressedAndReadBackWithItsAttachment()
+        Dim objOut As RMS_Express.Message = WithAttachment()
+        Assert.True(objOut.B2AssembleMessage())
+        Dim bytFrame() As Byte = objOut.B2Output(0)
+        Assert.Equal(1, bytFrame(0))
+        ' Blocks of at most 250 bytes; the checksum makes the data bytes sum to zero.
+        Assert.Equal(250, bytFrame(2 + "Binary run".Length + 3 + 1))
+
+        Dim objIn As New RMS_Express.Message
+        Dim lstResults As List(Of Integer) = Feed(objIn, bytFrame)
+        Assert.Equal(1, lstResults.Last)
+        Assert.DoesNotContain(lstResults, Function(r) r < 0)
+        Assert.Equal("Binary run", objIn.Subject)
+        Assert.True(objIn.Decompress(True))
+        Assert.True(objIn.B2DecodeMessage())
+        Assert.Equal(objOut.MessageId, objIn.MessageId)
+        Assert.Equal("W1TST", objIn.Sender)
+        Assert.Equal({"K2ABC", "n0call@example.org"}, objIn.ToAddresses.ToArray)
+        Assert.Equal("Body text" & vbCrLf & "second line", objIn.Body)
+        Assert.Equal("photo.jpg", objIn.Attachments.Single.FileName)
+        Assert.Equal(objOut.Attachments(0).Image, objIn.Attachments(0).Image)
+    End Sub
+
+    <Fact>
+    Public Sub CorruptedFramesAndDataAreRefused()
+        Dim objOut As RMS_Express.Message = WithAttachment()
+        objOut.B2AssembleMessage()
+        Dim bytFrame() As Byte = objOut.B2Output(0)
+        Dim intFirstData As Integer = 2 + "Binary run".Length + 3 + 2
+
+        Dim bytBadSum() As Byte = CType(bytFrame.Clone, Byte())
+        bytBadSum(bytBadSum.Length - 1) = CByte(bytBadSum(bytBadSum.Length - 1) Xor 1)
+        Assert.Equal(-2, Feed(New RMS_Express.Message, bytBadSum).Last)
+
+        Dim bytBadBlock() As Byte = CType(bytFrame.Clone, Byte())
+        bytBadBlock(intFirstData - 2) = 5
+        Assert.Contains(-1, Feed(New RMS_Express.Message, bytBadBlock))
+
+        ' A changed byte that the checksum does not catch is caught by the CRC.
+        Dim bytBadData() As Byte = CType(bytFrame.Clone, Byte())
+        bytBadData(intFirstData + 40) = CByte(bytBadData(intFirstData + 40) Xor &H10)
+        bytBadData(bytBadData.Length - 1) = CByte((bytBadData(bytBadData.Length - 1) + 256 - &H10 + If((bytFrame(intFirstData + 40) And &H10) = 0, 0, 32)) Mod 256)
+        Dim objIn As New RMS_Express.Message
+        Assert.Equal(1, Feed(objIn, bytBadData).Last)
+        Assert.False(objIn.Decompress(True))
+    End Sub
+
 End Class
