@@ -138,13 +138,14 @@ Public Class RunningProgram
     Public ReadOnly BetaMessage As String
     Public ReadOnly PropertiesPrompted As Boolean
     Public ReadOnly MainForm As Main
+    Private ReadOnly thrProgram As Thread
 
     Public Sub New()
         For Each strFolder As String In {"Data", "Messages", "Logs", "MMTemp"}
             If Directory.Exists(Path.Combine(Folder, strFolder)) Then Directory.Delete(Path.Combine(Folder, strFolder), True)
         Next
         File.WriteAllText(Path.Combine(Folder, "RMS Express.ini"), "[Telnet]" & vbCrLf & "Use External DNS=True" & vbCrLf)
-        Dim thrProgram As New Thread(Sub() GetType(Main).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
+        thrProgram = New Thread(Sub() GetType(Main).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
         thrProgram.SetApartmentState(ApartmentState.STA)
         thrProgram.IsBackground = True
         thrProgram.Start()
@@ -162,6 +163,7 @@ Public Class RunningProgram
 
     Public Sub Dispose() Implements IDisposable.Dispose
         OnUI(MainForm, Sub() MainForm.Close())
+        thrProgram.Join(10000)
     End Sub
 
 End Class

@@ -218,4 +218,35 @@ Public Class RulesTests
         Assert.False(objIn.Decompress(True))
     End Sub
 
+    <Fact>
+    Public Sub TheFourierTransformIsUnscaledForwardAndScaledByOneOverNBack()
+        Dim objFFT As New WMFFT
+        Dim objRandom As New Random(5)
+        For Each intN As Integer In {128, 256, 1024}
+            Dim dblRe(intN - 1), dblIm(intN - 1), dblFreqRe(intN - 1), dblFreqIm(intN - 1), dblBackRe(intN - 1), dblBackIm(intN - 1) As Double
+            For intIndex As Integer = 0 To intN - 1
+                dblRe(intIndex) = objRandom.NextDouble - 0.5
+                dblIm(intIndex) = objRandom.NextDouble - 0.5
+            Next
+            Dim dblKeptRe() As Double = CType(dblRe.Clone, Double())
+            objFFT.FourierTransform(intN, dblRe, dblIm, dblFreqRe, dblFreqIm)
+            objFFT.FourierTransform(intN, dblFreqRe, dblFreqIm, dblBackRe, dblBackIm, True)
+            Assert.Equal(dblKeptRe, dblRe)
+            For intIndex As Integer = 0 To intN - 1
+                Assert.Equal(dblRe(intIndex), dblBackRe(intIndex), 9)
+                Assert.Equal(dblIm(intIndex), dblBackIm(intIndex), 9)
+            Next
+
+            ' A cosine of amplitude 1 at bin 16 gives N/2 at bins 16 and N - 16.
+            Dim dblZero(intN - 1) As Double
+            For intIndex As Integer = 0 To intN - 1
+                dblRe(intIndex) = Math.Cos(2 * Math.PI * 16 * intIndex / intN)
+            Next
+            objFFT.FourierTransform(intN, dblRe, dblZero, dblFreqRe, dblFreqIm)
+            Assert.Equal(intN / 2, dblFreqRe(16), 6)
+            Assert.Equal(intN / 2, dblFreqRe(intN - 16), 6)
+            Assert.Equal(0, dblFreqRe(17), 6)
+        Next
+    End Sub
+
 End Class
