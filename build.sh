@@ -12,15 +12,17 @@ RUNNER=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.ex
 : > test-results.txt
 for tests in 001_Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \
              002_ViterbiEncoderLibrary/tests/bin/Debug/net48/ViterbiEncoderLibrary.Tests.dll \
-             004_RMSExpress/tests/bin/Debug/net48/RMSExpress.Tests.dll; do
+             004_RMSExpress/tests/bin/Debug/net48/RMSExpress.Tests.exe; do
     # A test folder that holds its own copy of the runner is run with it (the program under test
     # keeps its data beside the executable that runs it).
     runner="$(dirname "$tests")/xunit.console.exe"
     [ -f "$runner" ] || runner="$RUNNER"
-    mono "$runner" "$tests" -noshadow -parallel none > test-output.txt 2>&1 || true
-    cat test-output.txt
-    # A run that ended before its summary (the runner's process ended) counts as one failure.
-    grep "Total: [0-9]*, Errors:" test-output.txt >> test-results.txt || echo "$tests Total: 1, Errors: 1, Failed: 0, Skipped: 0" >> test-results.txt
+    timeout 1500 mono "$runner" "$tests" -noshadow -parallel none -verbose > test-output.txt 2>&1 || true
+    grep -v "^ *at \|^X11 Error\|^  \(Error\|Request\|Resource ID\|Serial\|Hwnd\|Control\):" test-output.txt
+    # Counted per test, so a runner that stalls at its end loses nothing; a test that started
+    # and never finished counts as failed.
+    grep -E "\[(STARTING|FINISHED|FAIL)\]" test-output.txt >> test-results.txt || true
+    grep -q "\[STARTING\]" test-output.txt || echo "[STARTING] $tests did not run" >> test-results.txt
 done
-awk '/Total: [0-9]+, Errors:/ { gsub(",", ""); for (i = 1; i <= NF; i++) { if ($i == "Total:") t += $(i+1); if ($i == "Errors:" || $i == "Failed:") f += $(i+1); if ($i == "Skipped:") s += $(i+1) } }
-     END { printf "%d passed, %d failed\n", t - f - s, f; exit (f > 0 || t == 0) }' test-results.txt
+awk '/\[STARTING\]/ { s++ } /\[FINISHED\]/ { t++ } /\[FAIL\]/ { f++ }
+     END { f += s - t; printf "%d passed, %d failed\n", t - (f - (s - t)), f; exit (f > 0 || t == 0) }' test-results.txt

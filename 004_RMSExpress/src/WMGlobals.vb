@@ -84,14 +84,48 @@ Public Module WMGlobals
     Public blnCWIDSent As Boolean
     Public blnSendingB2Message As Boolean
 
-    ''' <summary>Extended Hamming code of a frame type (0 to 15).</summary>
+    ''' <summary>
+    ''' The extended Hamming (8,4,4) code of a frame type (0 to 15): the type in the high four bits,
+    ''' three Hamming parity bits and an overall parity bit below. Any two codes differ in at least
+    ''' four bits, so in at least two of the four 4FSK symbols that carry them.
+    ''' </summary>
     Public Function ExHammEncode(ByVal bytFrameType As Byte) As Byte
-        Throw New NotImplementedException("WMGlobals.ExHammEncode")
+        Dim intD As Integer = bytFrameType And &HF
+        Dim intD3 As Integer = (intD >> 3) And 1, intD2 As Integer = (intD >> 2) And 1
+        Dim intD1 As Integer = (intD >> 1) And 1, intD0 As Integer = intD And 1
+        Dim intP2 As Integer = intD3 Xor intD2 Xor intD0
+        Dim intP1 As Integer = intD3 Xor intD1 Xor intD0
+        Dim intP0 As Integer = intD2 Xor intD1 Xor intD0
+        Dim intAll As Integer = intD3 Xor intD2 Xor intD1 Xor intD0 Xor intP2 Xor intP1 Xor intP0
+        Return CByte((intD << 4) Or (intP2 << 3) Or (intP1 << 2) Or (intP0 << 1) Or intAll)
     End Function
 
-    ''' <summary>The frame type nearest to four soft 4FSK symbols, and its distance.</summary>
+    ''' <summary>
+    ''' The frame type whose code best fits four received 4FSK symbols, given as four tone
+    ''' magnitudes each (16 values, tones 0 to 3 of each symbol in turn). The
+    ''' distance counts, per symbol, the share of its energy outside the expected tone: 0 is a
+    ''' perfect fit, and each symbol wholly in another tone adds 1.
+    ''' </summary>
     Public Function SoftExHammDecode(ByVal dblSymbols() As Double, ByRef dblDistance As Double) As Integer
-        Throw New NotImplementedException("WMGlobals.SoftExHammDecode")
+        Dim intBest As Integer = 0
+        dblDistance = Double.MaxValue
+        For intType As Integer = 0 To 15
+            Dim intCode As Integer = ExHammEncode(CByte(intType))
+            Dim dblSum As Double = 0
+            For intSymbol As Integer = 0 To 3
+                Dim intTone As Integer = (intCode >> (6 - 2 * intSymbol)) And 3
+                Dim dblTotal As Double = 0
+                For intIndex As Integer = 0 To 3
+                    dblTotal += dblSymbols(4 * intSymbol + intIndex)
+                Next
+                dblSum += If(dblTotal > 0, 1 - dblSymbols(4 * intSymbol + intTone) / dblTotal, 1)
+            Next
+            If dblSum < dblDistance Then
+                dblDistance = dblSum
+                intBest = intType
+            End If
+        Next
+        Return intBest
     End Function
 
     ''' <summary>

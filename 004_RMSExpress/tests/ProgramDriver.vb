@@ -141,24 +141,31 @@ Public Class RunningProgram
     Private ReadOnly thrProgram As Thread
 
     Public Sub New()
+        Me.New("[Telnet]" & vbCrLf & "Use External DNS=True" & vbCrLf, "W1TST")
+    End Sub
+
+    ''' <summary>Starts the program with these settings; without a callsign in them it asks for strCallsign.</summary>
+    Friend Sub New(ByVal strSettings As String, ByVal strCallsign As String)
         For Each strFolder As String In {"Data", "Messages", "Logs", "MMTemp"}
             If Directory.Exists(Path.Combine(Folder, strFolder)) Then Directory.Delete(Path.Combine(Folder, strFolder), True)
         Next
-        File.WriteAllText(Path.Combine(Folder, "RMS Express.ini"), "[Telnet]" & vbCrLf & "Use External DNS=True" & vbCrLf)
+        File.WriteAllText(Path.Combine(Folder, "RMS Express.ini"), strSettings)
         thrProgram = New Thread(Sub() GetType(Main).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
         thrProgram.SetApartmentState(ApartmentState.STA)
         thrProgram.IsBackground = True
         thrProgram.Start()
 
         BetaMessage = AnswerMessage()
-        Dim dlgProperties As SiteProperties = WaitForForm(Of SiteProperties)()
-        PropertiesPrompted = True
-        SetText(dlgProperties, "txtCallsign", "W1TST")
-        SetText(dlgProperties, "txtGridSquare", "FN42")
-        Click(dlgProperties, "btnUpdate")
-        WaitUntilClosed(dlgProperties)
+        If Not strSettings.Contains("Callsign=") Then
+            Dim dlgProperties As SiteProperties = WaitForForm(Of SiteProperties)()
+            PropertiesPrompted = True
+            SetText(dlgProperties, "txtCallsign", strCallsign)
+            SetText(dlgProperties, "txtGridSquare", "FN42")
+            Click(dlgProperties, "btnUpdate")
+            WaitUntilClosed(dlgProperties)
+        End If
         MainForm = WaitForForm(Of Main)()
-        WaitFor(Function() objExpressDatabase IsNot Nothing AndAlso OnUI(MainForm, Function() MainForm.Text.Contains("W1TST")))
+        WaitFor(Function() objExpressDatabase IsNot Nothing AndAlso OnUI(MainForm, Function() MainForm.Text.Contains(strCallsign)))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -249,4 +249,40 @@ Public Class RulesTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub AFrameMadeByWMModulateIsFoundAndReadBackByWMDemodulate()
+        Dim objCodec As New WMFrameCodec
+        intLeaderLength = 32
+        intLeaderExtension = 12
+        enmWINMORState = WMGlobals.ConnectionState.Disconnected
+        For Each intCarriers As Integer In {2, 8}
+            Dim bytData(16 * intCarriers + 1) As Byte
+            Call New Random(intCarriers).NextBytes(bytData)
+            Assert.True(objCodec.Encode(3, bytData, intCarriers))
+            Dim bytWave() As Byte = memWaveStream.ToArray
+            Dim lstSamples As New List(Of Short)(New Short(699) {})
+            For intIndex As Integer = 44 To bytWave.Length - 2 Step 2
+                lstSamples.Add(BitConverter.ToInt16(bytWave, intIndex))
+            Next
+            lstSamples.AddRange(New Short(599) {})
+            Dim fnShape As WMFrameCodec.FrameShape = Function(intFrameType As Integer, ByRef intFrameCarriers As Integer)
+                                                         intFrameCarriers = intCarriers
+                                                         Return bytData.Length
+                                                     End Function
+            Dim intType As Integer
+            Dim bytRead() As Byte = Nothing
+            Assert.Equal(0, objCodec.Decode(lstSamples.Take(lstSamples.Count \ 2).ToArray, fnShape, intType, bytRead))
+            Assert.Equal(1, objCodec.Decode(lstSamples.ToArray, fnShape, intType, bytRead))
+            Assert.Equal(3, intType)
+            Assert.Equal(bytData, bytRead)
+            ' Noise over a stretch of the body fails the check; the type is still read.
+            Dim objNoise As New Random(9)
+            For intIndex As Integer = lstSamples.Count - 4600 To lstSamples.Count - 1600
+                lstSamples(intIndex) = CShort(objNoise.Next(-16000, 16000))
+            Next
+            Assert.Equal(-2, objCodec.Decode(lstSamples.ToArray, fnShape, intType, bytRead))
+            Assert.Equal(3, intType)
+        Next
+    End Sub
+
 End Class
