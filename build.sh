@@ -8,6 +8,8 @@ if [ "$1" != "--tests" ]; then
     dotnet build RMSExpress.slnx -nologo -v q
     exec xvfb-run -a -s "-screen 0 1280x1024x24" sh -c 'openbox >/dev/null 2>&1 & sleep 1; exec ./build.sh --tests'
 fi
+# Mono's file dialogs open on ~/Desktop when the program names no folder, and complain if it is missing.
+mkdir -p "$HOME/Desktop"
 RUNNER=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 : > test-results.txt
 for tests in 001_Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \

@@ -246,7 +246,7 @@ Public Class Autoupdate
 
         'Start Autoupdate Exe
         Try
-            System.Diagnostics.Process.Start(strExecutionDirectory & "Autoupdate.exe", strParameters)
+            System.Diagnostics.Process.Start((strExecutionDirectory & "Autoupdate.exe").Replace("\"c, IO.Path.DirectorySeparatorChar), strParameters)
             Return True
         Catch
             Return False

@@ -22,6 +22,7 @@ Public Module Globals
     Public objExpressDatabase As ExpressDatabase
     Public objSavedProperties As SavedProperties
     Public objSELSALORServers As SELSALORServers
+    Public objAutoupdate As Autoupdate
     Public WMCB As WMControlBlock
 
     ' Directories

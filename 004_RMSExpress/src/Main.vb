@@ -760,6 +760,7 @@ Public Class Main
         ' The database is created here, after the callsign is known. DisplayContacts and
         ' DisplayFolder read it, so they must come after this line.
         Globals.objSELSALORServers = New SELSALORServers()
+        Globals.objAutoupdate = New Autoupdate()
         Globals.objExpressDatabase = New ExpressDatabase()
         DisplayContacts()
         DisplayFolder("Inbox")
