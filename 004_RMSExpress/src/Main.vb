@@ -405,6 +405,8 @@ Public Class Main
         If Globals.blnTelnetAutoforward Then lblTelnetForwarding.Text = "Next telnet auto sent/receive: " & FormatDateTime(dttLastTelnetAutoforward.AddMinutes(Globals.intTelnetAutoforwardInterval), DateFormat.LongTime)
         mnuMessageEdit.Visible = False
         mnuMessageAction.Visible = False
+        ' Mono's TextBox has a menu of its own, which would hide mnuMessageAction.
+        txtMessage.ContextMenu = Nothing
         tmrAutoforward.Start()
         tmrStart.Start()
 
@@ -461,7 +463,7 @@ Public Class Main
 
     Private Sub mnuCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuCopy.Click
 
-        Clipboard.SetText(txtMessage.SelectedText)
+        If txtMessage.SelectedText <> "" Then Clipboard.SetText(txtMessage.SelectedText)
 
     End Sub
 

@@ -90,7 +90,7 @@ Public Class MessageEditor
     End Sub
 
     ''' <summary>
-    ''' Files the message in strFolder. A message for the Outbox needs a To address, and every
+    ''' Files the message in strFolder. A message, a draft as well, needs a To address, and every
     ''' address must be a radio callsign, a tactical name or an Internet address.
     ''' </summary>
     Private Function SaveTo(ByVal strFolder As String) As Boolean
@@ -101,7 +101,7 @@ Public Class MessageEditor
         For Each strAddress As String In SplitAddresses(txtCcAddresses.Text)
             objMessage.AddAddress(strAddress, True)
         Next
-        If strFolder = "Outbox" And objMessage.ToAddresses.Count = 0 Then
+        If objMessage.ToAddresses.Count = 0 Then
             MsgBox("No To: address...", MsgBoxStyle.Information)
             Return False
         End If
@@ -114,7 +114,8 @@ Public Class MessageEditor
         objMessage.Sender = strMyCallsign
         objMessage.Source = strMyCallsign
         objMessage.Subject = txtSubject.Text.Trim
-        objMessage.Body = txtBody.Text
+        ' Mono's TextBox ends a typed line with LF alone.
+        objMessage.Body = txtBody.Text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
         objMessage.MessageDate = Date.UtcNow
         objMessage.Attachments.AddRange(lstAttachments)
         objExpressDatabase.SaveMessage(objMessage, strFolder)

@@ -573,7 +573,7 @@ Public Class Winmor
         cmbCenterFrequencies.Text = cmbCenterFrequencies.Text.Trim
     End Sub
 
-    Private Sub cmbCenterFrequencies_TextChanged(sender As Object, e As System.EventArgs) Handles cmbCenterFrequencies.TextChanged
+    Private Sub cmbCenterFrequencies_TextChanged(sender As Object, e As System.EventArgs) Handles cmbCenterFrequencies.TextChanged, cmbCenterFrequencies.SelectedIndexChanged
 
         Dim intKHz As Double
 

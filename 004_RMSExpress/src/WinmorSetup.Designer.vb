@@ -322,11 +322,11 @@
         '
         'lblSpeedTest
         '
-        Me.lblSpeedTest.AutoSize = True
+        Me.lblSpeedTest.AutoSize = False
         Me.lblSpeedTest.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
         Me.lblSpeedTest.Location = New System.Drawing.Point(140, 308)
         Me.lblSpeedTest.Name = "lblSpeedTest"
-        Me.lblSpeedTest.Size = New System.Drawing.Size(43, 15)
+        Me.lblSpeedTest.Size = New System.Drawing.Size(90, 17)
         Me.lblSpeedTest.TabIndex = 212
         Me.lblSpeedTest.Text = "Speed:"
         '

@@ -148,7 +148,7 @@ Public Class WinmorSetup
         Me.Close()
 
     End Sub
-    Private Sub cmbPTTControl_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbPTTPort.TextChanged
+    Private Sub cmbPTTControl_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbPTTPort.TextChanged, cmbPTTPort.SelectedIndexChanged
         ' PTT line and baud rate only apply to a serial port. The Icom address only applies to the
         ' Icom CI-V line on a serial port.
         cmbPTTLines.Enabled = cmbPTTPort.Text <> "VOX"
@@ -158,7 +158,7 @@ Public Class WinmorSetup
 
     End Sub
 
-    Private Sub cmbPTTLines_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbPTTLines.TextChanged
+    Private Sub cmbPTTLines_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbPTTLines.TextChanged, cmbPTTLines.SelectedIndexChanged
         txtIcomAddress.Enabled = (cmbPTTLines.Text = "Icom CI-V")
     End Sub
 

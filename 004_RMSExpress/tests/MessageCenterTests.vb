@@ -141,7 +141,8 @@ Public Class MessageCenterTests
         WaitFor(Function() OnUI(dlgAttachments, Function() Member(Of ListBox)(dlgAttachments, "lstAttachments").Items.Count = 2))
         CloseWith(dlgAttachments, "mnuClose")
         SetText(dlgEditor, "txtSubject", "First light")
-        SetText(dlgEditor, "txtBody", "Hello from the test")
+        ' A line typed in Mono's TextBox ends with LF alone.
+        SetText(dlgEditor, "txtBody", "Hello from the test" & vbLf & "Come by Sunday")
         CloseWith(dlgEditor, "mnuSend")
 
         ShowFolder("btnOutbox")
@@ -153,6 +154,7 @@ Public Class MessageCenterTests
         Dim objMessage As New RMS_Express.Message
         objMessage.Mime = objExpressDatabase.GetMime(MidOf("First light"))
         Assert.True(objMessage.DecodeMime())
+        Assert.Contains("Hello from the test" & vbCrLf & "Come by Sunday", objMessage.Body)
         Assert.Equal({Path.GetFileName(strFirst), Path.GetFileName(strSecond)}, objMessage.Attachments.Select(Function(a) a.FileName).ToArray)
         Assert.Equal({0, 1, 2, 255}, objMessage.Attachments(1).Image.Select(Function(b) CInt(b)).ToArray)
     End Sub
@@ -202,8 +204,10 @@ Public Class MessageCenterTests
     End Sub
 
     <Fact>
-    Public Sub F_ADraftIsSavedThenEditedAndSent()
+    Public Sub F_ADraftNeedsAToAddressAndIsSavedThenEditedAndSent()
         Dim dlgEditor As MessageEditor = OpenEditor("mnuNewMessage")
+        Click(dlgEditor, "mnuSaveDraft")
+        Assert.Equal("No To: address...", AnswerMessage())
         SetText(dlgEditor, "txtToAddresses", "K2ABC;W3XYZ;")
         SetText(dlgEditor, "txtSubject", "Draft plan")
         CloseWith(dlgEditor, "mnuSaveDraft")
@@ -385,10 +389,16 @@ Public Class MessageCenterTests
     End Sub
 
     <Fact>
-    Public Sub P_PreviewTextIsSelectedAndCopied()
+    Public Sub P_ThePreviewsOwnMenuSelectsAndCopiesText()
         Receive("Copy me")
         SelectRow("Copy me")
         Preview("Copy me")
+        ' A right-click: the window system asks the preview for its context menu.
+        Dim txtMessage As TextBox = Member(Of TextBox)(frmMain, "txtMessage")
+        frmMain.BeginInvoke(New Action(Sub() GetType(Control).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(txtMessage, {Windows.Forms.Message.Create(txtMessage.Handle, &H7B, txtMessage.Handle, New IntPtr(-1))})))
+        Assert.True(WaitFor(Function() OnUI(frmMain, Function() Member(Of ContextMenuStrip)(frmMain, "mnuMessageAction").Visible)))
+        ' Nothing is selected yet; a fault in the handler is thrown here.
+        OnUI(frmMain, Sub() Member(Of ToolStripMenuItem)(frmMain, "mnuCopy").PerformClick())
         Click(frmMain, "mnuSelectAll")
         Assert.True(WaitFor(Function() OnUI(frmMain, Function() Member(Of TextBox)(frmMain, "txtMessage").SelectedText.Contains("Body of Copy me"))))
         Click(frmMain, "mnuCopy")

@@ -16,12 +16,11 @@ Public Class WinmorSetupTests
         Return WaitForForm(Of WinmorSetup)()
     End Function
 
-    ''' <summary>Picks a list item. Mono raises no TextChanged for a pick from a drop-down list, Windows does: it is raised here.</summary>
+    ''' <summary>Picks a list item.</summary>
     Private Sub Choose(ByVal dlgSetup As WinmorSetup, ByVal strCombo As String, ByVal strItem As String)
         OnUI(dlgSetup, Sub()
                            Dim cmbList As ComboBox = Member(Of ComboBox)(dlgSetup, strCombo)
                            cmbList.SelectedItem = cmbList.Items.Cast(Of String).First(Function(s) s.StartsWith(strItem))
-                           GetType(Control).GetMethod("OnTextChanged", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(cmbList, {EventArgs.Empty})
                        End Sub)
     End Sub
 
@@ -72,17 +71,23 @@ Public Class WinmorSetupTests
                                 Return strSpeed <> "" AndAlso OnUI(dlgSetup, Function() Member(Of Button)(dlgSetup, "btnSpeedTest").Enabled)
                             End Function, 60))
         Assert.True(CInt(strSpeed) > 0)
+        Dim lblSpeedTest As Label = Member(Of Label)(dlgSetup, "lblSpeedTest")
+        Assert.InRange(OnUI(dlgSetup, Function() TextRenderer.MeasureText("Speed: " & strSpeed, lblSpeedTest.Font).Width), 1, OnUI(dlgSetup, Function() lblSpeedTest.ClientSize.Width))
         Click(dlgSetup, "btnClose")
         WaitUntilClosed(dlgSetup)
     End Sub
 
     <Fact>
-    Public Sub C_UpdateSavesEverySettingAndARefusedIcomAddressSavesNothing()
+    Public Sub C_ASerialPortEnablesItsControlsAndUpdateSavesEverySettingButARefusedIcomAddress()
         Dim dlgSetup As WinmorSetup = OpenSetup()
+        ' A port as SerialPort.GetPortNames lists it, where this machine has none.
+        OnUI(dlgSetup, Sub() If Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Count = 1 Then Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Add("/dev/ttyS0"))
+        Choose(dlgSetup, "cmbPTTPort", "/dev/")
+        Dim strPort As String = Field(dlgSetup, "cmbPTTPort")
+        Choose(dlgSetup, "cmbPTTLines", "Icom CI-V")
+        Assert.Equal({True, True, True, False}, OnUI(dlgSetup, Function() {"cmbPTTLines", "cmbPTTBaudRate", "txtIcomAddress", "lblVox"}.Select(Function(c) If(c = "lblVox", Member(Of Control)(dlgSetup, c).Visible, Member(Of Control)(dlgSetup, c).Enabled)).ToArray))
         Choose(dlgSetup, "cmbCapture", "Virtual Line 1")
         Choose(dlgSetup, "cmbPlayback", "Virtual Line 2")
-        Choose(dlgSetup, "cmbPTTPort", "VOX")
-        Choose(dlgSetup, "cmbPTTLines", "Icom CI-V")
         Choose(dlgSetup, "cmbBandwidth", "1600")
         Choose(dlgSetup, "cmbModMode", "8PSK")
         OnUI(dlgSetup, Sub()
@@ -99,7 +104,7 @@ Public Class WinmorSetupTests
         WaitUntilClosed(dlgSetup)
         ' What Main_Load reads back at the next start.
         Dim objSaved As New SavedProperties(strExecutionDirectory)
-        Assert.Equal({"Virtual Line 1-01", "Virtual Line 2-02", "VOX", "Icom CI-V", "7C", "8PSK"},
+        Assert.Equal({"Virtual Line 1-01", "Virtual Line 2-02", strPort, "Icom CI-V", "7C", "8PSK"},
                      {"Capture Device", "Playback Device", "PTT Port", "PTT Line", "Icom Address", "Modulation Mode"}.Select(Function(k) objSaved.GetString("Winmor", k, "")).ToArray)
         Assert.Equal(1600, objSaved.GetInteger("Winmor", "Bandwidth", 0))
         Assert.Equal(70, objSaved.GetInteger("Winmor", "Drive Level", 0))

@@ -84,7 +84,7 @@ Public Class WinmorTests
         WMCB.PTTPort = "VOX"
         WMCB.Bandwidth = 1600
         WMCB.CWId = False
-        File.WriteAllText(strExecutionDirectory & "PublicPMBOs.txt", "W2TST,14105.0" & vbCrLf)
+        File.WriteAllText(strExecutionDirectory & "PublicPMBOs.txt", "W2TST,14105.0" & vbCrLf & "K1RMS,14105.0" & vbCrLf)
     End Sub
 
     Private Function OpenWinmor() As Winmor
@@ -149,6 +149,10 @@ Public Class WinmorTests
             OnUI(frmMain, Sub() objExpressDatabase.SaveMessage(objMessage, "Outbox"))
 
             dlgWinmor = OpenWinmor()
+            ' Picking a listed station brings its frequency, also after another on the same frequency.
+            OnUI(dlgWinmor, Sub() Member(Of ComboBox)(dlgWinmor, "cmbCallsigns").SelectedIndex = 1)
+            OnUI(dlgWinmor, Sub() Member(Of ComboBox)(dlgWinmor, "cmbCallsigns").SelectedIndex = 0)
+            Assert.Equal("USB Dial Frequency: 14103.5 kHz", OnUI(dlgWinmor, Function() Member(Of Label)(dlgWinmor, "lblDialFrequency").Text))
             StartCall(dlgWinmor, "W2TST")
             Assert.True(WaitFor(Function() SessionText(dlgWinmor).Contains("*** Connected to W2TST"), 60), SessionText(dlgWinmor))
             Assert.True(WaitFor(Function() SessionText(dlgWinmor).Contains("*** Disconnected at"), 300), SessionText(dlgWinmor))
