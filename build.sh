@@ -27,4 +27,4 @@ for tests in 001_Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \
     grep -q "\[STARTING\]" test-output.txt || echo "[STARTING] $tests did not run" >> test-results.txt
 done
 awk '/\[STARTING\]/ { s++ } /\[FINISHED\]/ { t++ } /\[FAIL\]/ { f++ }
-     END { f += s - t; printf "%d passed, %d failed\n", t - (f - (s - t)), f; exit (f > 0 || t == 0) }' test-results.txt
+     END { printf "%d passed, %d failed\n", t - f, f + s - t; exit (f + s - t > 0 || t == 0) }' test-results.txt

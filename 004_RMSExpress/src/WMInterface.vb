@@ -201,14 +201,8 @@ Public Class WMInterface
         Next
         If intFrameStart < 0 Then
             While lstSamples.Count - intSearchPtr >= 1024
-                Dim bytWindow(4095) As Byte
-                For intIndex As Integer = 0 To 1023
-                    Dim intSample As Integer = lstSamples(intSearchPtr + intIndex)
-                    bytWindow(4 * intIndex) = CByte(intSample And &HFF)
-                    bytWindow(4 * intIndex + 1) = CByte((intSample >> 8) And &HFF)
-                Next
                 Dim dblPilotBin As Double
-                If objDemodulate.SearchForLeaderTone(bytWindow, 0, dblPilotBin) > LEADER_SCORE Then
+                If objDemodulate.SearchForLeaderTone(WMFrameCodec.SampleBytes(lstSamples.GetRange(intSearchPtr, 1024).ToArray), 0, dblPilotBin) > LEADER_SCORE Then
                     intFrameStart = Math.Max(0, intSearchPtr - 512)
                     intDecodedAt = 0
                     Exit While
@@ -619,15 +613,10 @@ Public Class WMFrameCodec
     ''' more samples are needed, -1 when no frame is found, -2 when the frame fails its check.
     ''' </summary>
     Public Function Decode(ByVal intSamples() As Short, ByVal fnShape As FrameShape, ByRef intType As Integer, ByRef bytData() As Byte) As Integer
-        Dim bytIQ(4 * intSamples.Length - 1) As Byte
-        For intIndex As Integer = 0 To intSamples.Length - 1
-            bytIQ(4 * intIndex) = CByte(intSamples(intIndex) And &HFF)
-            bytIQ(4 * intIndex + 1) = CByte((intSamples(intIndex) >> 8) And &HFF)
-        Next
         Dim dblI() As Double = {}
         Dim dblQ() As Double = {}
         Dim dblPeak, dblCorrection As Double
-        objDemodulate.NCOMixIQ(dblI, dblQ, dblPeak, bytIQ, NCOFrequency, 12000)
+        objDemodulate.NCOMixIQ(dblI, dblQ, dblPeak, SampleBytes(intSamples), NCOFrequency, 12000)
         Dim intPtr As Integer = 0
         If Not objDemodulate.AcquireCoarseSymbolFraming(intPtr, dblI, dblQ, dblCorrection) Then Return -1
         intType = objDemodulate.AcquireFrameType4FSK(intPtr, dblI, dblQ, 12)
@@ -654,6 +643,16 @@ Public Class WMFrameCodec
 
     Public Shared NCOFrequency As Double = -375
 
+    ''' <summary>Samples as WMDemodulate reads them: four bytes each, the 16-bit sample little-endian in the first two.</summary>
+    Public Shared Function SampleBytes(ByVal intSamples() As Short) As Byte()
+        Dim bytIQ(4 * intSamples.Length - 1) As Byte
+        For intIndex As Integer = 0 To intSamples.Length - 1
+            bytIQ(4 * intIndex) = CByte(intSamples(intIndex) And &HFF)
+            bytIQ(4 * intIndex + 1) = CByte((intSamples(intIndex) >> 8) And &HFF)
+        Next
+        Return bytIQ
+    End Function
+
     ''' <summary>
     ''' Soft code bits of a phase change: 0 is bits 00, +90 degrees 01, 180 degrees 11 and -90
     ''' degrees 10, each bit 28 for a sure 0 and 228 for a sure 1, in between along the way.
@@ -674,6 +673,5 @@ Public Class WMFrameCodec
             bytSecond = 28
         End If
     End Sub
-
 
 End Class
