@@ -89,17 +89,23 @@ Public Class Main
         If blnDownloadComplete Then
 
             If strTargetProcessIDText <> "0000" Then
-                objProcess = Process.GetProcessById(strTargetProcessIDText)
+                Try
+                    objProcess = Process.GetProcessById(strTargetProcessIDText)
+                Catch ex As ArgumentException
+                    objProcess = Nothing ' The target has already exited
+                End Try
 
-                objProcess.CloseMainWindow()
-                ' Mono does not wait on a process it did not start, so this polls for up to 60 s.
-                For i = 1 To 600
-                    If objProcess.WaitForExit(100) Then Exit For
-                    Threading.Thread.Sleep(100)
-                Next i
-                If Not objProcess.HasExited Then
-                    Me.Close()
-                    Exit Sub
+                If objProcess IsNot Nothing Then
+                    objProcess.CloseMainWindow()
+                    ' Mono does not wait on a process it did not start, so this polls for up to 60 s.
+                    For i = 1 To 600
+                        If objProcess.WaitForExit(100) Then Exit For
+                        Threading.Thread.Sleep(100)
+                    Next i
+                    If Not objProcess.HasExited Then
+                        Me.Close()
+                        Exit Sub
+                    End If
                 End If
 
             Else
@@ -113,8 +119,8 @@ Public Class Main
         Try
             If System.IO.File.Exists(strPath & ".old") Then
                 System.IO.File.Delete(strPath & ".old")
-                System.IO.File.Move(strPath, strPath & ".old")
             End If
+            System.IO.File.Move(strPath, strPath & ".old")
         Catch
             WriteLog("Unable to rename existing .exe file to .exe.old")
             End

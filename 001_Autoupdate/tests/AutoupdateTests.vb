@@ -94,6 +94,23 @@ Public Class AutoupdateTests
     End Sub
 
     <Fact>
+    Public Sub ATargetThatHasAlreadyExitedIsStillUpdated()
+        Dim bytNewExe As Byte() = File.ReadAllBytes(Path.Combine(strBinDir, "Autoupdate.exe"))
+        Publish("Gone", New Dictionary(Of String, Byte()) From {{"Gone.exe", bytNewExe}})
+        Dim strTarget As String = Path.Combine(strTargetDir, "Gone.exe")
+        File.WriteAllText(strTarget, "old exe")
+        File.Copy(Path.Combine(strBinDir, "nsoftware.IPWorks.dll"), Path.Combine(strTargetDir, "nsoftware.IPWorks.dll"))
+        Dim objTarget As Process = Process.Start(New ProcessStartInfo("true") With {.UseShellExecute = False})
+        objTarget.WaitForExit()
+
+        Dim objUpdater As Process = StartUpdater(strTarget & "|Gone.exe|" & CStr(bytNewExe.Length \ 1024 + 1) & "| |" & objTarget.Id & "|")
+        Assert.True(objUpdater.WaitForExit(60000), "the updater did not end")
+        Assert.Contains("File: Gone.exe Updated", ReadLog(strUpdaterDir))
+        Assert.Equal(bytNewExe, File.ReadAllBytes(strTarget))
+        Assert.Equal("old exe", File.ReadAllText(strTarget & ".old"))
+    End Sub
+
+    <Fact>
     Public Sub TestDownloadShowsProgressAndLeavesTheTargetAlone()
         Dim bytFirst(40000) As Byte
         Dim bytSecond(9000) As Byte
