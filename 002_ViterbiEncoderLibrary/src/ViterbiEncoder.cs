@@ -84,8 +84,8 @@ namespace ViterbiEncoderLibrary
             byte[] decodedData = new byte[(symbolBits.Length / 16) - 1];
 
             //decodedData will have one symbol/bit less than the encoded data we 
-            //originally encoded
-            viterbi(ref metric, decodedData, symbolBits, (uint)symbolBits.Length, mettab);
+            //originally encoded; the decoder is told its number of bits
+            viterbi(ref metric, decodedData, symbolBits, (uint)decodedData.Length * 8, mettab);
 
             return decodedData;
         }

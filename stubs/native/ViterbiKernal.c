@@ -99,22 +99,23 @@ int encodeSafe(unsigned char *symbols, unsigned char *data, unsigned nbytes)
     return n;
 }
 
-/* Decodes nsyms soft symbols (the count the caller passes; 16 per data byte plus 16 for the
- * flush byte) into nsyms / 16 - 1 data bytes, following the best path that ends in state 0, and
- * writes that path's metric. Returns 0, or -1 when there is no whole data byte to decode. */
-int viterbi(unsigned long long *metric, unsigned char *data, unsigned char *symbols, unsigned nsyms,
+/* Decodes nbits data bits (the count the caller passes) from 2 * nbits soft symbols and the 16
+ * that follow them for the flush byte into nbits / 8 data bytes, following the best path that
+ * ends in state 0, and writes that path's metric. Returns 0, or -1 when there is no whole data
+ * byte to decode. */
+int viterbi(unsigned long long *metric, unsigned char *data, unsigned char *symbols, unsigned nbits,
             int mettab[2][256])
 {
     long long *now, *next, *swap;
     unsigned char *decisions;
-    unsigned nbits = (nsyms / 16) * 8, k;
+    unsigned nsteps = (nbits / 8 + 1) * 8, k;
     int s, bit;
-    if (nsyms < 32) return -1;
+    if (nbits < 8) return -1;
     now = malloc(64 * sizeof(long long));
     next = malloc(64 * sizeof(long long));
-    decisions = malloc((size_t)nbits * 64);
+    decisions = malloc((size_t)nsteps * 64);
     for (s = 0; s < 64; s++) now[s] = s ? -1000000000LL : 0;
-    for (k = 0; k < nbits; k++) {
+    for (k = 0; k < nsteps; k++) {
         for (s = 0; s < 64; s++) next[s] = -4000000000000000000LL;
         for (s = 0; s < 64; s++) {
             for (bit = 0; bit < 2; bit++) {
@@ -130,10 +131,10 @@ int viterbi(unsigned long long *metric, unsigned char *data, unsigned char *symb
         swap = now; now = next; next = swap;
     }
     *metric = (unsigned long long)now[0];
-    memset(data, 0, nbits / 8 - 1);
-    for (s = 0, k = nbits; k-- > 0;) {
+    memset(data, 0, nbits / 8);
+    for (s = 0, k = nsteps; k-- > 0;) {
         int in = s & 1;
-        if (k < nbits - 8 && in) data[k / 8] |= (unsigned char)(0x80 >> (k % 8));
+        if (k < nsteps - 8 && in) data[k / 8] |= (unsigned char)(0x80 >> (k % 8));
         s = (s >> 1) | (decisions[k * 64 + s] << 5);
     }
     free(now);
