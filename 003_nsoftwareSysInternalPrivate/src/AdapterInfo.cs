@@ -97,7 +97,7 @@ namespace nsoftware.Sys.Internal.Private
                             // aborting the whole parse.
                             try {
                                 int mask = 0;
-                                CIPHlpAPI.ConvertLengthToIpv4Mask(24, ref mask);
+                                CIPHlpAPI.ConvertLengthToIpv4Mask(pAddress.OnLinkPrefixLength, ref mask);
                                 SubnetMask = new System.Net.IPAddress((long)mask).ToString();
                             } catch (Exception) { }
                         }

@@ -52,7 +52,7 @@ namespace nsoftware.Sys.Internal.Private
 			if(credentials != null) FreeCredentialsHandle.Invoke(credentials);
 			credentials = new SecHandle();
 
-			if(securityContext != null) FreeCredentialsHandle.Invoke(securityContext);
+			if(securityContext != null) DeleteSecurityContext.Invoke(securityContext);
 			securityContext = new SecHandle();
 		}
 
@@ -65,7 +65,7 @@ namespace nsoftware.Sys.Internal.Private
 			}
 			if(securityContext != null)
 			{
-				FreeCredentialsHandle.Invoke(securityContext);
+				DeleteSecurityContext.Invoke(securityContext);
 				securityContext = null;
 			}
 		}
@@ -172,6 +172,8 @@ namespace nsoftware.Sys.Internal.Private
 					outputBufferDesc.pBuffers  = &outputBuffer;
 					outputBufferDesc.ulVersion = SECBUFFER_VERSION;
 
+					// A new exchange replaces the context of the last one, which is deleted first.
+					DeleteSecurityContext.Invoke(securityContext);
 					int status = InitializeSecurityContext.Invoke(credentials, null, remoteHost, requirements, 0x00000000, SECURITY_NATIVE_DREP, null, 0x00000000, securityContext, &outputBufferDesc, ref attributes, ref timestamp);
 					if(status < 0)
 					{

@@ -96,6 +96,16 @@ namespace nsoftware.Sys.Internal.Private
 		[DllImport(SECURITY_DLL, EntryPoint = "FreeCredentialsHandle")]
 		private static extern int FreeCredentialsHandleNT(SecHandle handle);
 		internal static FreeCredentialsHandleDelegate FreeCredentialsHandle = null;
+
+		//DeleteSecurityContext
+		[DllImport(CE_SECUR32_DLL, EntryPoint = "DeleteSecurityContext")]
+		private static extern int DeleteSecurityContextCE(SecHandle context);
+		internal delegate int DeleteSecurityContextDelegate(SecHandle context);
+		[DllImport(SCHANNEL_DLL, EntryPoint = "DeleteSecurityContext")]
+		private static extern int DeleteSecurityContext9X(SecHandle context);
+		[DllImport(SECURITY_DLL, EntryPoint = "DeleteSecurityContext")]
+		private static extern int DeleteSecurityContextNT(SecHandle context);
+		internal static DeleteSecurityContextDelegate DeleteSecurityContext = null;
 		
 		//FreeContextBufferBuffer
 		[DllImport(SECURITY_DLL, EntryPoint = "FreeContextBuffer")]
@@ -137,6 +147,7 @@ namespace nsoftware.Sys.Internal.Private
 			AcceptSecurityContext       = null;
 			AcquireCredentialsHandle    = null;
 			FreeCredentialsHandle       = null;
+			DeleteSecurityContext       = null;
 			FreeContextBuffer           = null;
 			InitializeSecurityContext   = null;
 			QueryContextAttributes		= null;
@@ -150,6 +161,7 @@ namespace nsoftware.Sys.Internal.Private
 					AcceptSecurityContext       += AcceptSecurityContextCE;
 					AcquireCredentialsHandle    += AcquireCredentialsHandleCE;
 					FreeCredentialsHandle       += FreeCredentialsHandleCE;
+					DeleteSecurityContext       += DeleteSecurityContextCE;
 					FreeContextBuffer            = FreeContextBufferCE;
 					InitializeSecurityContext   += InitializeSecurityContextCE;
 					QueryContextAttributes		 = QueryContextAttributesCE;					
@@ -158,6 +170,7 @@ namespace nsoftware.Sys.Internal.Private
 					AcceptSecurityContext       += AcceptSecurityContext9X;
 					AcquireCredentialsHandle    += AcquireCredentialsHandle9X;
 					FreeCredentialsHandle       += FreeCredentialsHandle9X;
+					DeleteSecurityContext       += DeleteSecurityContext9X;
 					FreeContextBuffer            = FreeContextBuffer9X;
 					InitializeSecurityContext   += InitializeSecurityContext9X;
 					QueryContextAttributes		 = QueryContextAttributes9X;
@@ -167,6 +180,7 @@ namespace nsoftware.Sys.Internal.Private
 					AcceptSecurityContext       += AcceptSecurityContextNT;
 					AcquireCredentialsHandle    += AcquireCredentialsHandleNT;
 					FreeCredentialsHandle       += FreeCredentialsHandleNT;
+					DeleteSecurityContext       += DeleteSecurityContextNT;
 					FreeContextBuffer            = FreeContextBufferNT;
 					InitializeSecurityContext   += InitializeSecurityContextNT;
 					QueryContextAttributes		 = QueryContextAttributesNT;

@@ -258,14 +258,14 @@ namespace nsoftware.Sys.Internal.Private {
     }
 
     /// <summary>
-    /// The whole array is copied, and offset and length are not used. The returned block comes from
+    /// The length bytes from offset are copied. The returned block comes from
     /// AllocHLocal and must be released with FreeHLocal. A null array yields IntPtr.Zero.
     /// </summary>
     public static IntPtr ByteArrayToPtr(byte[] bytes, int offset, int length) {
       if (bytes == null)
         return IntPtr.Zero;
-      IntPtr ptr = AllocHLocal(bytes.Length);
-      Marshal.Copy(bytes, 0, ptr, bytes.Length);
+      IntPtr ptr = AllocHLocal(length);
+      Marshal.Copy(bytes, offset, ptr, length);
       return ptr;
     }
 

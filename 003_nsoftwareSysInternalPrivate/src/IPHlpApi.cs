@@ -835,7 +835,7 @@ namespace nsoftware.Sys.Internal.Private
             {
                 IP_ADAPTER_INDEX_MAP temp = info.Adapter[i];
                 // only release if the name of the adapter is given (note the adapter is what needs to be given, not the connecction name.
-                if (temp.Name.ToUpper().IndexOf(adapterName) > 0)
+                if (temp.Name.ToUpper().IndexOf(adapterName) >= 0)
                 {
                     // Only the first matching adapter is released or renewed. The method then
                     // returns and does not look at later matches.

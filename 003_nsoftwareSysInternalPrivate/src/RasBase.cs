@@ -53,10 +53,11 @@ namespace nsoftware.Sys.Internal.Private
     {
         public static int posSizeofEapInfo = 0;
         /// <summary>
-        /// The second field starts after a 4-byte size, and the struct ends one pointer later. That
-        /// gives 8 bytes with 4-byte pointers and 12 bytes with 8-byte pointers.
+        /// The second field, a pointer, starts after a 4-byte size padded to the pointer's alignment,
+        /// and the struct ends one pointer later. That gives 8 bytes with 4-byte pointers and 16
+        /// bytes with 8-byte pointers.
         /// </summary>
-        public static int posPBEapInfo = posSizeofEapInfo + 4;
+        public static int posPBEapInfo = posSizeofEapInfo + PTR_SIZE;
 
         public static int structSize = posPBEapInfo + PTR_SIZE;
 

@@ -468,10 +468,10 @@ namespace nsoftware.Sys.Internal.Private
 
 		public string szEntry
 		{
-			// This passes RAS_MaxEntryName+TERM as the limit, whereas the other wrappers pass the
-			// bare maximum length.
+			// The read takes the whole field; the write, like the other wrappers, passes the bare
+			// maximum length, so the terminator lands in the TERM slot.
 			get{return ReadCString(posEntry,RAS_MaxEntryName+TERM);}
-			set{WriteCString(posEntry,value,RAS_MaxEntryName+TERM);}
+			set{WriteCString(posEntry,value,RAS_MaxEntryName);}
 		}
 	
 		#endregion
@@ -635,7 +635,7 @@ namespace nsoftware.Sys.Internal.Private
 		public static int posConn = posSize + IntPtr.Size;
 		
 		// Offset of the TCHAR(1 byte) szEntryName[RAS_MaxEntryName + 1] member in the struct.
-		public static int posEntryName = posConn + DWORD;
+		public static int posEntryName = posConn + IntPtr.Size;
 		
 		// Offset of the TCHAR(1 byte) szDeviceType[RAS_MaxDeviceType + 1] member in the struct.
 		public static int posDeviceType = posEntryName + RAS_MaxEntryName + TERM;
@@ -672,8 +672,8 @@ namespace nsoftware.Sys.Internal.Private
 
 		public IntPtr hrasConn
 		{
-			// Reads only four bytes and widens them to an IntPtr.
-			get{return new IntPtr(ReadInt32(posConn));}
+			// Reads the whole pointer-sized handle.
+			get{return ReadIntPtr(posConn);}
 		}
 		
 		public string szEntryName

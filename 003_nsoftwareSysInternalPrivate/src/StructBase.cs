@@ -122,15 +122,17 @@ namespace nsoftware.Sys.Internal.Private
 		
 		protected void WriteCString(int offset, string value, int length)
 		{
-			// The length is clamped to the declared struct size, and then to the string's own
-			// length.
-			if(offset + length > Size)
-				length = Size - offset;	//don't allow writing outside of bounds.
+			// length is the field's byte length less its terminator slot. It is clamped so that
+			// the terminator still fits in the declared struct size, and then to the string's own
+			// length, in characters.
+			int term = ansi ? 1 : CHAR_WIDTH;
+			if(offset + length + term > Size)
+				length = Size - offset - term;	//don't allow writing outside of bounds.
 
-			// If the string is empty we cannot write a null terminator.
-			if(length == 0) return;
+			// If there is no room we cannot write a null terminator.
+			if(length <= 0) return;
 			
-			length = Math.Min(value.Length, length);
+			length = Math.Min(value.Length, ansi ? length : length / CHAR_WIDTH);
 
 			IntPtr head = new IntPtr(((IntPtr)ptr).ToInt64() + offset);
 			if(ansi)
@@ -139,8 +141,7 @@ namespace nsoftware.Sys.Internal.Private
 				{
 					Marshal.WriteByte(head,i,(byte)value[i]);
 				}
-				// The terminator goes at index length. A string that fills the field exactly
-				// writes its terminator one byte past the clamped length.
+				// The terminator goes at index length, inside the field's terminator slot.
 				Marshal.WriteByte(head,length,(byte)0);
 			}
 			else	// wide chars.  This could be 1 byte for Win9X

@@ -9,19 +9,19 @@ namespace nsoftware.Sys.Internal.Private {
     #region Offsets
 
     /// <summary>
-    /// The byte layout mirrors the native WSADATA: two 16-bit versions, two text fields of 257
-    /// characters each, two 16-bit limits, then a pointer. Each offset builds on the one before it,
+    /// The byte layout mirrors the native WSADATA: two 16-bit versions, text fields of 257 and 129
+    /// characters, two 16-bit limits, then a pointer. Each offset builds on the one before it,
     /// so inserting or resizing a field shifts every later offset and structSize.
     /// </summary>
     static int posVersion = 0;
     static int posHighVersion = posVersion + sizeof(Int16);
     static int posDescription = posHighVersion + sizeof(Int16);
     /// <summary>
-    /// The text fields are sized as CHAR_WIDTH * 257, which leaves room for the characters plus a
-    /// terminator.
+    /// The text fields are sized as CHAR_WIDTH * 257 and CHAR_WIDTH * 129, which leaves room for
+    /// the characters plus a terminator.
     /// </summary>
     static int posSystemStatus = posDescription + CHAR_WIDTH * 257;
-    static int posMaxSockets = posSystemStatus + CHAR_WIDTH * 257;
+    static int posMaxSockets = posSystemStatus + CHAR_WIDTH * 129;
     static int posMaxUdpDg = posMaxSockets + sizeof(Int16);
     static int posVendorInfo = posMaxUdpDg + sizeof(Int16);
     static int structSize = posVendorInfo + PTR_SIZE;

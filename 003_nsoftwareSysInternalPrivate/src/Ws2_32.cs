@@ -74,13 +74,14 @@ namespace nsoftware.Sys.Internal.Private {
       }
       servent ret = new servent();
       try {
-        // The port is truncated to 16 bits and converted to network order before the lookup. On
-        // this path the returned port is left in network order, unlike in GetServiceByName.
+        // The port is truncated to 16 bits and converted to network order before the lookup. The
+        // returned port is converted back to host order, as in GetServiceByName.
         IntPtr ptr = GetServByPort(IPAddress.HostToNetworkOrder((Int16) port), protocol);
         if (ptr == IntPtr.Zero) {
           return ret;
         }
         ret = (servent) Marshal.PtrToStructure(ptr, typeof(servent));
+        ret.port = IPAddress.NetworkToHostOrder(ret.port);
       } finally {
         WSACleanup();
       }
@@ -93,21 +94,20 @@ namespace nsoftware.Sys.Internal.Private {
 
     /// <summary>
     /// Walks the null-terminated pointer array that aliases points to and joins the names with
-    /// single spaces. An absent list gives the empty string. sv is a copy, so advancing aliases
-    /// does not change the caller's value.
+    /// single spaces. An absent list gives the empty string.
     /// </summary>
     public static string GetAliases(servent sv) {
       if ((IntPtr) sv.aliases == IntPtr.Zero)
         return STRING0;
-      IntPtr curr = Marshal.ReadIntPtr((IntPtr) sv.aliases);
+      IntPtr list = (IntPtr) sv.aliases;
+      IntPtr curr = Marshal.ReadIntPtr(list);
       string ret = STRING0;
       while (curr != IntPtr.Zero) {
         ret += ret.Length > 0 ? " " : "";
         ret += ReadCString(curr);
-        // The pointer is stepped through a 32-bit integer, so this walk only works where addresses
-        // fit in 32 bits.
-        sv.aliases = (Int32) (IntPtr) (((IntPtr) (((IntPtr) sv.aliases)).ToInt32() + IntPtr.Size ));
-        curr = Marshal.ReadIntPtr((IntPtr) sv.aliases);
+        // The pointer is stepped as a whole IntPtr, so the walk also works with 64-bit addresses.
+        list = new IntPtr(list.ToInt64() + IntPtr.Size);
+        curr = Marshal.ReadIntPtr(list);
       }
       return ret;
     }
