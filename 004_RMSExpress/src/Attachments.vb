@@ -60,7 +60,7 @@ Public Class Attachments
             Dim bytBinaryReaderResults() As Byte
             Try
                 objBinaryReader = New System.IO.BinaryReader(IO.File.Open(dlgAttachment.FileName, IO.FileMode.Open, IO.FileAccess.Read))
-                bytBinaryReaderResults = objBinaryReader.ReadBytes(10000000)
+                bytBinaryReaderResults = objBinaryReader.ReadBytes(CInt(objBinaryReader.BaseStream.Length))
                 objBinaryReader.Close()
             Catch
                 MsgBox("File not found or is not accessable...", MsgBoxStyle.Information)
@@ -151,7 +151,7 @@ Public Class Attachments
                 Dim objSaveFile As New SaveFileDialog
                 objSaveFile.FileName = strTarget
                 objSaveFile.InitialDirectory = objSavedProperties.GetString(Application.ProductName, "Last Attachment Directory", "")
-                objSaveFile.ShowDialog()
+                If objSaveFile.ShowDialog() <> DialogResult.OK Then Exit Sub
 
                 Dim fishwrite As IO.BinaryWriter = New System.IO.BinaryWriter(IO.File.Open(objSaveFile.FileName, System.IO.FileMode.Create))
                 fishwrite.Write(Attachment.Image)

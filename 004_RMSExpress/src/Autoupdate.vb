@@ -30,8 +30,8 @@ Public Class Autoupdate
                 'New update is available
                 blnNewUpdateAvailable = True
                 If (Not blnRequireManualStart) Or (blnManualStart) Then StartAutoupdate()
-                blnManualStart = False
             End If
+            blnManualStart = False
 
         End If
 
@@ -199,16 +199,17 @@ Public Class Autoupdate
     Sub PostVersionRecord()
 
         Try
-            Dim objIpwPostVersion As New nsoftware.IPWorks.Udpport
+            Using objIpwPostVersion As New nsoftware.IPWorks.Udpport
 
-            objIpwPostVersion.RemoteHost = "versions.example"
-            objIpwPostVersion.RemotePort = 8778
+                objIpwPostVersion.RemoteHost = "versions.example"
+                objIpwPostVersion.RemotePort = 8778
 
-            objIpwPostVersion.AcceptData = False
-            objIpwPostVersion.Active = True
+                objIpwPostVersion.AcceptData = False
+                objIpwPostVersion.Active = True
 
-            objIpwPostVersion.Send(GetBytes("00," & strMyCallsign & "," & Application.ProductName & "," & Application.ProductVersion))
-            objIpwPostVersion.Active = False
+                objIpwPostVersion.Send(GetBytes("00," & strMyCallsign & "," & Application.ProductName & "," & Application.ProductVersion))
+                objIpwPostVersion.Active = False
+            End Using
 
         Catch
 

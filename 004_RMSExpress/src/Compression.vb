@@ -40,7 +40,6 @@ Public Class Compression
 
         Catch
             MsgBox(Err.Description, MsgBoxStyle.Critical)
-            End
             Return False
         End Try
     End Function
@@ -69,7 +68,6 @@ Public Class Compression
 
         Catch
             MsgBox(Err.Description, MsgBoxStyle.Critical)
-            End
             Return False
         End Try
     End Function

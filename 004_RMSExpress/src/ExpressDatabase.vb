@@ -452,7 +452,7 @@ Public Class ExpressDatabase
         objMessage.B2AssembleMessage()  ' Assemble B2F headers if any
 
         Dim objRegisterEntry As RegisterEntry
-        SyncLock Globals.objExpressDatabase
+        SyncLock Globals.objDatabaseLock
 
             ' Load values into Registry table and write it out
             objRegisterEntry.MessageId = objMessage.MessageId
@@ -554,7 +554,9 @@ Public Class ExpressDatabase
 
     Public Sub RemoveContact(ByVal strContact As String)
         ' Changes to contacts stay in memory until SaveContacts runs, as Close does.
-        If dicContacts.ContainsKey(strContact) Then dicContacts.Remove(strContact)
+        SyncLock (Globals.objDatabaseLock)
+            If dicContacts.ContainsKey(strContact) Then dicContacts.Remove(strContact)
+        End SyncLock
     End Sub
 
     Public ReadOnly Property GetContacts() As SortedDictionary(Of String, DateTime)

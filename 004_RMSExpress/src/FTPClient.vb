@@ -33,7 +33,8 @@ Public Class FTPClient
             objFTP.Logon()
             objFTP.Download()
 
-            While Not blnDownloadComplete
+            Dim dttTimeout As Date = Now.AddSeconds(intTimeout)
+            While Not blnDownloadComplete And Now < dttTimeout
                 objFTP.DoEvents()
             End While
 

@@ -491,8 +491,10 @@ Public Class Main
 
             If eFileDlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Try
-                    'Open the selected file with its associated program
-                    OpenWithAssociatedProgram(eFileDlg.FileName)
+                    'Open each selected file with its associated program
+                    For Each strFile As String In eFileDlg.FileNames
+                        OpenWithAssociatedProgram(strFile)
+                    Next
                 Catch
                     MsgBox(Err.Description, MsgBoxStyle.Information)
                 End Try
@@ -643,7 +645,7 @@ Public Class Main
         For Each objRow In objRows
             strMID = objRow.Cells(1).Value.ToString
             If Globals.objExpressDatabase.IsMIDInFolder(strMID, strFolder) Then
-                If MsgBox(" MID " & strMID & " is already in " & strFolder & " folder!  Replace?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then Exit Sub
+                If MsgBox(" MID " & strMID & " is already in " & strFolder & " folder!  Replace?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then Exit For
             End If
             Globals.objExpressDatabase.ChangeFolder(strMID, strFolder)
         Next
@@ -721,7 +723,7 @@ Public Class Main
 
         tmrGetMessage.Enabled = False
         txtMessage.Clear()
-        If grdMessageList.Rows.Count > 0 Then
+        If grdMessageList.SelectedRows.Count > 0 Then
             Dim objMessage As New Message
             strMID = CStr(grdMessageList.SelectedRows(0).Cells(1).Value)
             mnuViewAttachments.Enabled = Not CStr(grdMessageList.SelectedRows(0).Cells(3).Value).Trim = ""

@@ -590,7 +590,7 @@ Public Class Message
 
      Public ReadOnly Property CompressedSize() As Integer
           Get
-               If bytCompressed.Length = 0 Then B2AssembleMessage()
+               If bytCompressed.Length <= 1 Then B2AssembleMessage()
                Return bytCompressed.Length
           End Get
      End Property
@@ -737,7 +737,7 @@ Public Class Message
 
           Dim sb As New Text.StringBuilder
 
-          If IsDate(MessageDate) Then
+          If MessageDate <> Date.MinValue Then
                sb.Append("Date: " & DateToRFC822Date(MessageDate) & strCrLf)
           Else
                sb.Append("Date: " & DateToRFC822Date(Date.UtcNow) & strCrLf)
@@ -934,8 +934,8 @@ Public Class Message
 
           Body = Body.Trim
 
-          ' Fix newlines
-          Body = Body.Replace(vbLf, "")
+          ' Fix newlines: CR LF, a bare LF and a bare CR each become CR LF
+          Body = Body.Replace(vbCrLf, vbCr).Replace(vbLf, vbCr)
           Body = Body.Replace(vbCr, vbCrLf)
 
           ' Strip multiple consecutive newlines
@@ -1047,7 +1047,7 @@ Public Class Message
 
      Public ReadOnly Property UncompressedSize() As Integer
           Get
-               If bytUncompressed.Length = 0 Then B2AssembleMessage()
+               If bytUncompressed.Length <= 1 Then B2AssembleMessage()
                Return bytUncompressed.Length
           End Get
      End Property

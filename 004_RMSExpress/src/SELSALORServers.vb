@@ -99,7 +99,7 @@ Public Class SELSALORServers
 
         For i As Integer = 1 To 5
             If blnCMSState(i) Then
-                If TestServer(GetCurrentCMSHost()) Then
+                If TestServer(MyDNS(GetCurrentCMSHost())) Then
                     Return True
                 Else
                     If GetNextCMSHost() <> "" Then
@@ -132,14 +132,16 @@ Public Class SELSALORServers
 
     Public Function GetCurrentCMSCity() As String
 
-        If intCurrentSiteIndex = 0 Then
+        ' Read once: the cycle thread may set the index back to 0 meanwhile.
+        Dim intSiteIndex As Integer = intCurrentSiteIndex
+        If intSiteIndex = 0 Then
             Return ""
         End If
 
         Dim strCity As String
         Dim strParts() As String
 
-        strCity = CMSSites(intCurrentSiteIndex)
+        strCity = CMSSites(intSiteIndex)
 
         ' The city is the part before the first dot. Only "SanDiego" gets a space added.
         strParts = strCity.Split(CChar("."))
@@ -197,7 +199,7 @@ Public Class SELSALORServers
             Return False
         End If
 
-        Dim objIPPort As New nsoftware.IPWorks.Ipport
+        Dim objIPPort As nsoftware.IPWorks.Ipport
 
         Try
 

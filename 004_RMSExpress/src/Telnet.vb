@@ -59,6 +59,8 @@ Public Class Telnet
     ''' Guards the enqueue in OnDataIn.
     ''' </summary>
     Private objDataInputLock As New Object
+    ''' <summary>The remote's answers to the last outbound block, one per proposal.</summary>
+    Private lstAcceptance As New List(Of Integer)
     Private queDataInput As New Queue(Of Byte())
 
     ''' <summary>
@@ -82,7 +84,7 @@ Public Class Telnet
         ' than five.
         If intMessageCount > 5 Then intMessageCount = 5
 
-        Dim lstAcceptance As List(Of Integer) = B2ParseAcceptance(strText)
+        lstAcceptance = B2ParseAcceptance(strText)
 
         If lstAcceptance.Count = intMessageCount Then
             ' Sending messages...
@@ -149,8 +151,9 @@ Public Class Telnet
     End Sub
 
     ''' <summary>
-    ''' Moves the first intProposed entries to Sent Items whatever their individual answers, then
-    ''' drops them from the front of the list. The list must still hold at least that many entries.
+    ''' Moves the accepted ones among the first intProposed entries to Sent Items, so a deferred one
+    ''' stays in the outbox, then drops them all from the front of the list. The list must still
+    ''' hold at least that many entries.
     ''' </summary>
     Private Sub B2ConfirmSentMessages()
         Dim intMessageIndex As Integer
@@ -162,9 +165,9 @@ Public Class Telnet
         If intMessageCount > 5 Then intMessageCount = 5
 
         For intMessageIndex = 0 To intMessageCount - 1
-            ' Move first message in queue to Sent
+            ' Move first message in queue to Sent when it was accepted
             Dim msgNext As Message = lstPendingOutboundMessages(0)
-            objExpressDatabase.ChangeFolder(msgNext.MessageId, "Sent Items")
+            If lstAcceptance(intMessageIndex) >= 0 Then objExpressDatabase.ChangeFolder(msgNext.MessageId, "Sent Items")
             lstPendingOutboundMessages.RemoveAt(0)
         Next intMessageIndex
 
@@ -272,18 +275,20 @@ Public Class Telnet
                 If Not objMessageInbound.Decompress(True) Then
                     Send("[207] Protocol Error - Unable to decompress received binary compressed message...", True)
                     Disconnect(5000)
-                    SyncLock objDatabaseLock
+                    SyncLock objDataInputLock
                         ' Drop buffered input so nothing more is parsed after the error.
                         queDataInput.Clear()
                     End SyncLock
+                    objMessageInbound = Nothing
                     Exit For
                 End If
                 If Not objMessageInbound.B2DecodeMessage Then
                     Send("[208] Protocol Error - Unable to decode received binary compressed message...", True)
                     Disconnect(5000)
-                    SyncLock objDatabaseLock
+                    SyncLock objDataInputLock
                         queDataInput.Clear()
                     End SyncLock
+                    objMessageInbound = Nothing
                     Exit For
                 End If
                 intInboundProposalIndex += 1
@@ -306,9 +311,10 @@ Public Class Telnet
             ElseIf intReceived < 0 Then
                 Send("*** Protocol Error - Problem receiving B2 message...", True)
                 Disconnect(5000)
-                SyncLock objDatabaseLock
+                SyncLock objDataInputLock
                     queDataInput.Clear()
                 End SyncLock
+                objMessageInbound = Nothing
                 Exit For
             End If
         Next bytByte
@@ -465,6 +471,7 @@ Public Class Telnet
             If Not objTCPPort Is Nothing Then
                 objTCPPort.Connected = False
             End If
+            objTCPPort.Dispose()
             objTCPPort = Nothing
         End If
 
@@ -1010,7 +1017,9 @@ DoBytes:
         Do While queDataInput.Count > 0
             Dim bytNext As Byte()
             Try
-                bytNext = queDataInput.Dequeue
+                SyncLock objDataInputLock
+                    bytNext = queDataInput.Dequeue
+                End SyncLock
             Catch
                 Exit Do
             End Try

@@ -129,7 +129,7 @@ Public Class Viterbi
         Dim dblSigmasq, dblDenom As Double
         Dim dblNormLim, dblConstDbl0, dblConstDbl1 As Double
         Dim i As Integer                  ' Voltage bin index
-        Dim dblMetric(1, 254) As Double   ' Decision metric
+        Dim dblMetric(1, 255) As Double   ' Decision metric
 
         intAmplitude = intAmp
         ' Example: 10 dB gives 10, noise power 0.05 and sigma about 0.224; dblSigmasq holds sigma
@@ -148,12 +148,12 @@ Public Class Viterbi
         dblNormLim = (dblNormLim + 1) / dblSigmasq
         dblConstDbl0 = Normal(dblNormLim)
 
-        ' Metric is log2 of this symbol's probability over the mean of both, less the bias,
-        ' rounded to an integer before intScale is applied.
-        dblMetric(0, 0) = CInt(Log2(2 * dblConstDbl0 / (dblConstDbl1 + dblConstDbl0)) - dblBias)
-        dblMetric(1, 0) = CInt(Log2(2 * dblConstDbl1 / (dblConstDbl1 + dblConstDbl0)) - dblBias)
+        ' Metric is log2 of this symbol's probability over the mean of both, less the bias; it is
+        ' rounded only after intScale is applied.
+        dblMetric(0, 0) = Log2(2 * dblConstDbl0 / (dblConstDbl1 + dblConstDbl0)) - dblBias
+        dblMetric(1, 0) = Log2(2 * dblConstDbl1 / (dblConstDbl1 + dblConstDbl0)) - dblBias
 
-        For i = 1 To 254
+        For i = 1 To 255
             If (i = 28) Then
                 i = i + 0
             End If
@@ -171,15 +171,14 @@ Public Class Viterbi
             dblNormLim = (((i - intOffset) - 0.5) / intAmp + 1) / dblSigmasq
             dblConstDbl0 = dblConstDbl0 - Normal(dblNormLim)
 
-            dblMetric(0, i) = CInt(Log2(2 * dblConstDbl0 / (dblConstDbl1 + dblConstDbl0)) - dblBias)
-            dblMetric(1, i) = CInt(Log2(2 * dblConstDbl1 / (dblConstDbl1 + dblConstDbl0)) - dblBias)
+            dblMetric(0, i) = Log2(2 * dblConstDbl0 / (dblConstDbl1 + dblConstDbl0)) - dblBias
+            dblMetric(1, i) = Log2(2 * dblConstDbl1 / (dblConstDbl1 + dblConstDbl0)) - dblBias
 
         Next i
 
-        ' Floor(x + 0.5) rounds halves up. Entry 255 is never written, so a symbol of 255 reads
-        ' whatever it held before (zero on the first call).
+        ' Floor(x + 0.5) rounds halves up. Every entry, 255 included, is written.
         Dim n As Integer = 0
-        Do While (n < 255)
+        Do While (n < 256)
 
             ' Floor: Returns the largest integer less than or equal to the specified double-precision floating-point number
             aryMettab(0, n) = Math.Floor(dblMetric(0, n) * intScale + 0.5)

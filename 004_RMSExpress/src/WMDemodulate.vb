@@ -874,10 +874,8 @@ Public Class WMDemodulate
 
         intNumOfSymbols = Math.Min(intMaxSymbolCnt, Math.Floor((dblI.Length - intPtr) / SampPerSym))
         dblPhaseAvgError = 0
-        ' The measurement uses the last whole symbols in the buffer, not the ones at intPtr. For
-        ' example, with 20 whole symbols left and a maximum of 8, it starts 12 symbols past
-        ' intPtr. With 7 left, it starts at intPtr.
-        intPointer = intPtr + (SampPerSym * (((dblI.Length - intPtr) \ SampPerSym) - intNumOfSymbols))
+        ' The measurement uses the pilot symbols that start at the sync point intPtr.
+        intPointer = intPtr
 
         ' Differences are rounded to the nearest multiple of pi. Only remainders under pi / 4
         ' count toward the average.

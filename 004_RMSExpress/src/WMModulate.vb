@@ -791,7 +791,7 @@ Public Class WMModulate
                 Return intValue
             Else
 
-                XlimFact = 0.2247 * (32700 - intClippedValue)
+                XlimFact = ((32700 - intClippedValue) / 0.2247)
 
                 dblTemp = -(intClippedValue + XlimFact * (Math.Sqrt(-intValue / intClippedValue) - 1))
                 Return CInt(Max(-32700, dblTemp))

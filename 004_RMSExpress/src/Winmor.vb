@@ -49,6 +49,8 @@ Public Class Winmor
     ''' confirmations to the front of lstPendingOutboundMessages.
     ''' </summary>
     Private intProposed As Integer
+    ''' <summary>The remote's answers to the last outbound block, one per proposal.</summary>
+    Private lstAcceptance As New List(Of Integer)
     ''' <summary>
     ''' Shared by inbound and outbound proposal checksums, and reset at the start of each block.
     ''' </summary>
@@ -73,7 +75,6 @@ Public Class Winmor
     Private Sub B2Acceptance(ByVal strText As String)
 
         Dim intMessagesProposed As Integer = intProposed
-        Dim lstAcceptance As List(Of Integer)
 
         If intMessagesProposed > 5 Then intMessagesProposed = 5
         lstAcceptance = B2ParseAcceptance(strText)
@@ -90,7 +91,7 @@ Public Class Winmor
         For intIndex1 = 0 To intMessagesProposed - 1
             ' 0 or more means send, using the value as the offset passed to B2Output. -1 means
             ' rejected, and the message is filed as sent. Any other value, such as a deferral
-            ' (-2), is only logged and the message stays pending.
+            ' (-2), is only logged and the message stays in the outbox.
             Dim i As Integer = lstAcceptance.Item(intIndex1)
             Dim objOutboundMessage As Message = lstPendingOutboundMessages(intIndex1)
             If i >= 0 Then
@@ -130,8 +131,9 @@ Public Class Winmor
     End Sub
 
     ''' <summary>
-    ''' Files the first intProposed messages (at most 5) as sent and removes them from the front of
-    ''' the pending list. This relies on the list order being unchanged since the proposal was sent.
+    ''' Files the accepted ones among the first intProposed messages (at most 5) as sent, so a
+    ''' deferred one stays in the outbox, and removes them all from the front of the pending list.
+    ''' This relies on the list order being unchanged since the proposal was sent.
     ''' </summary>
     Private Sub B2ConfirmSentMessages()
 
@@ -141,7 +143,7 @@ Public Class Winmor
         Dim intIndex1 As Integer
         For intIndex1 = 0 To intMessagesProposed - 1
             Dim objOutboundMessage As Message = lstPendingOutboundMessages.Item(0)
-            Globals.objExpressDatabase.ChangeFolder(objOutboundMessage.MessageId, "Sent Items")
+            If lstAcceptance(intIndex1) >= 0 Then Globals.objExpressDatabase.ChangeFolder(objOutboundMessage.MessageId, "Sent Items")
             lstPendingOutboundMessages.RemoveAt(0)
         Next
         StateChange(B2States.WaitingForNewCommand)
@@ -294,13 +296,19 @@ Public Class Winmor
 
                         '***** This is where we must save the message
                         objMessageInbound.CMSSite = "WINMOR"
-                        ' A failed save is logged, but the message still counts as received and
-                        ' the session continues.
+                        ' A failed save is logged and the link is dropped at once, so the remote
+                        ' gets no next command that would acknowledge the message and keeps it.
                         Try
                             Globals.objExpressDatabase.SaveMessage(objMessageInbound, "InBox")
                         Catch Ex As Exception
                             WMLogs.Exception("[B2MessageInbound] Save message to Express Data base, Err: " & Ex.ToString)
                             WinmorLog("*** Failure saving message " & objMessageInbound.MessageId & " to data base.")
+                            enmState = ELinkStates.Disconnecting
+                            objWMInterface.ImmediateDisconnect()
+                            queReceivedData.Clear()
+                            objMessageInbound.Close()
+                            objMessageInbound = Nothing
+                            Exit Sub
                         End Try
 
                         WinmorLog("*** " & objMessageInbound.MessageId & " - " & objMessageInbound.UncompressedSize.ToString & "/" & objMessageInbound.CompressedSize.ToString & " bytes received" & vbCrLf)
@@ -552,7 +560,7 @@ Public Class Winmor
         For intSite = 0 To strSelectedRMSSites.Length - 1
             ' Each site line is a callsign followed by comma-separated frequencies, and field 0 is
             ' the callsign.
-            If strSelectedRMSSites(intSite).StartsWith(cmbCallsigns.Text) Then
+            If strSelectedRMSSites(intSite).StartsWith(cmbCallsigns.Text & ",") Then
                 strFrequencies = strSelectedRMSSites(intSite).Split(",")
                 If strFrequencies.Length > 1 Then
                     cmbCenterFrequencies.Items.Clear()
@@ -1114,6 +1122,7 @@ Public Class Winmor
         tmrPoll.Dispose()
         'Free up Memory resources
         memWaveStream.Dispose()
+        memWaveStream = Nothing
 
         If objWMInterface IsNot Nothing Then objWMInterface.Close()
         objWMInterface = Nothing

@@ -10,7 +10,7 @@ Public Class WinmorChannels
         ' turning into two entries.
         cmbWMChannelName.Text = cmbWMChannelName.Text.Replace("|", "")
         ' A name already present in the list is refused.
-        If strWMChannelNames.IndexOf(cmbWMChannelName.Text) <> -1 Then
+        If ("|" & strWMChannelNames).IndexOf("|" & cmbWMChannelName.Text & "|") <> -1 Then
             MsgBox(cmbWMChannelName.Text & " is in use...", MsgBoxStyle.Information)
             cmbWMChannelName.Focus()
             Return
@@ -28,7 +28,7 @@ Public Class WinmorChannels
         If intLen = -1 Then
             intLen = strTemp.Length
         End If
-        lngCF = KHzToHz(cmbCenterFrequencies.Text.Substring(0, intLen))
+        lngCF = KHzToHz(strTemp.Substring(0, intLen))
 
         ' The bounds are in Hz, 1800 to 54000 kHz; 1800000 and 54000000 themselves pass.
         If lngCF < 1800000 Or lngCF > 54000000 Then
@@ -89,12 +89,19 @@ Public Class WinmorChannels
         ' This saves an empty name, so the next Load stops before filling any fields.
         objSavedProperties.WriteString("Winmor", "Last Channel", cmbWMChannelName.Text)
         btnAdd.Enabled = False
-        btnDelete.Enabled = True
-        btnUpdate.Enabled = True
+        btnDelete.Enabled = False
+        btnUpdate.Enabled = False
     End Sub
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
-        ' Delete must run first, because AddChannel refuses a name that is still listed.
+        ' Delete must run first, because AddChannel refuses a name that is still listed. A
+        ' frequency that AddChannel would refuse is caught before, so the channel is kept.
+        Dim lngCF As Integer = KHzToHz(cmbCenterFrequencies.Text.Trim.ToLower.Split("w"c)(0))
+        If lngCF < 1800000 Or lngCF > 54000000 Then
+            MsgBox("Center frequency must be greater than 1800 and less than 54000 KHz", MsgBoxStyle.Critical)
+            cmbCenterFrequencies.Focus()
+            Return
+        End If
         DeleteChannel()
         AddChannel()
     End Sub
@@ -103,10 +110,10 @@ Public Class WinmorChannels
         Dim i As Integer
         Dim a() As String
         Dim ii As Integer
-        For i = 0 To strSelectedMBOs.Length
+        For i = 0 To strSelectedMBOs.Length - 1
             ' Each entry is "CALL,freq,freq...". Fields after the first comma fill the frequency
             ' list.
-            If strSelectedMBOs(i).StartsWith(cmbCallSigns.Text) Then
+            If strSelectedMBOs(i).StartsWith(cmbCallSigns.Text & ",") Then
                 a = strSelectedMBOs(i).Split(","c)
                 If a.Length > 1 Then
                     cmbCenterFrequencies.Items.Clear()
@@ -128,7 +135,7 @@ Public Class WinmorChannels
 
         ' Only text matching a stored name plus "|" loads values, so a partly typed name changes
         ' nothing.
-        If strWMChannelNames.IndexOf(cmbWMChannelName.Text & "|") = -1 Then
+        If ("|" & strWMChannelNames).IndexOf("|" & cmbWMChannelName.Text & "|") = -1 Then
             Exit Sub
         End If
 
@@ -156,7 +163,7 @@ Public Class WinmorChannels
         ' This acts on whatever name is in the box: its section goes, and so does its entry in the
         ' list.
         objSavedProperties.DeleteKey(cmbWMChannelName.Text)
-        strWMChannelNames = strWMChannelNames.Replace(cmbWMChannelName.Text & "|", "")
+        strWMChannelNames = ("|" & strWMChannelNames).Replace("|" & cmbWMChannelName.Text & "|", "|").Substring(1)
         objSavedProperties.WriteString("Winmor", "Channel Names", strWMChannelNames)
         Dim Names As String() = strWMChannelNames.Split("|"c)
         cmbWMChannelName.Items.Clear()

@@ -74,7 +74,7 @@ Public Class WinmorSetup
                         devSelectedPlaybackDevice.SetCooperativeLevel(Me, CooperativeLevel.Priority)
                         KeyPTT(True)
                         System.Threading.Thread.Sleep(1000)
-                        PlaySoundFile()
+                        If Not PlaySoundFile() Then Exit Sub
                         btnTwoTone.BackColor = Drawing.Color.LightSalmon
                         ' The wait loop below blocks the UI thread, so the form is repainted here
                         ' to show the salmon colour while transmitting.
@@ -99,9 +99,12 @@ Public Class WinmorSetup
             MsgBox("Could not create DirectSound device:  " & cmbPlayback.Text, , "Sound Device Error!")
         Catch Err As Exception
             MsgBox("Could not create DirectSound device:  " & Err.ToString, , "Sound Device Error!")
+        Finally
+            ' However the test ends, a keyed PTT line is released and the button can be used again.
+            If WMGlobals.objPTTSerialPort IsNot Nothing AndAlso WMGlobals.objPTTSerialPort.IsOpen Then KeyPTT(False)
+            btnTwoTone.Enabled = True                                          'Re-enable the button
+            btnTwoTone.BackColor = System.Drawing.SystemColors.Control
         End Try
-        btnTwoTone.Enabled = True                                          'Re-enable the button
-        btnTwoTone.BackColor = System.Drawing.SystemColors.Control
 
     End Sub
 
@@ -235,6 +238,7 @@ Public Class WinmorSetup
             ' Rewinds to the start of the wave TwoToneTest wrote, so the buffer is built from the
             ' RIFF header onward.
             WMGlobals.memWaveStream.Seek(0, IO.SeekOrigin.Begin)
+            If bufPlayback IsNot Nothing Then bufPlayback.Dispose()
             bufPlayback = New SecondaryBuffer(WMGlobals.memWaveStream, devSelectedPlaybackDevice)   ' Define the secondary buffer            
             ' Each track bar step (0 to 100) is 50 hundredths of a decibel. Example: level 60
             ' gives -2000, which is 20 dB below full volume.
@@ -322,6 +326,7 @@ Public Class WinmorSetup
         End If
         WMGlobals.objPTTSerialPort = Nothing
         WMGlobals.memWaveStream.Dispose()
+        WMGlobals.memWaveStream = Nothing
     End Sub
 
     Private Sub WinmorSetup_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

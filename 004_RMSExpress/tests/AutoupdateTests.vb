@@ -44,4 +44,38 @@ Public Class AutoupdateTests
         Assert.Empty(Directory.GetFiles(strDataDirectory))
     End Sub
 
+    <Fact>
+    Public Sub AManualCheckThatFindsNothingDoesNotLetALaterCheckStartTheUpdater()
+        Dim strFolder As String = Path.Combine(objFtp.Root, "Autoupdate", Application.ProductName)
+        Directory.CreateDirectory(strFolder)
+        File.WriteAllText(Path.Combine(strFolder, Application.ProductName & ".dat"), "0.0|RMS Express.exe|120" & vbCrLf)
+        ' The updater the check would start: a script in the program's folder that leaves a mark.
+        strExecutionDirectory = Path.Combine(Path.GetTempPath, "program-" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
+        strDataDirectory = strExecutionDirectory
+        Directory.CreateDirectory(strExecutionDirectory)
+        File.WriteAllText(strExecutionDirectory & "Autoupdate.exe", "#!/bin/sh" & vbLf & "touch """ & strExecutionDirectory & "started""" & vbLf)
+        Process.Start("chmod", "+x """ & strExecutionDirectory & "Autoupdate.exe""").WaitForExit()
+
+        Using objVersions As New UdpClient(New IPEndPoint(IPAddress.Loopback, 8778))
+            objVersions.Client.ReceiveTimeout = 30000
+            Dim objFrom As IPEndPoint = Nothing
+            Dim objUpdate As New Autoupdate With {.RequireManualStart = True}
+            objUpdate.StartManualTest()
+            objVersions.Receive(objFrom)
+            Threading.Thread.Sleep(500)
+            Assert.True(WaitFor(Function() Not objUpdate.UpdateInProgress))
+            Assert.False(objUpdate.UpdateAvailable)
+
+            ' A newer version, found by the next timed check.
+            File.WriteAllText(Path.Combine(strFolder, Application.ProductName & ".dat"), "999.0|RMS Express.exe|120" & vbCrLf)
+            CType(GetType(Autoupdate).GetProperty("tmrTestForNewCode", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(objUpdate, Nothing), Timers.Timer).Interval = 1
+            objVersions.Receive(objFrom)
+            Threading.Thread.Sleep(500)
+            Assert.True(WaitFor(Function() Not objUpdate.UpdateInProgress))
+            Assert.True(objUpdate.UpdateAvailable)
+            Threading.Thread.Sleep(1000)
+            Assert.False(File.Exists(strExecutionDirectory & "started"))
+        End Using
+    End Sub
+
 End Class

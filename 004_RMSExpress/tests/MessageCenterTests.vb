@@ -234,6 +234,12 @@ Public Class MessageCenterTests
             SelectRow("Folder tour")
             Assert.Contains("From: K2ABC", Preview("Folder tour"))
         Next
+        ' With no row selected, the preview is emptied.
+        OnUI(frmMain, Sub()
+                          Grid.ClearSelection()
+                          GetType(Main).GetMethod("tmrGetMessage_Tick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(frmMain, {Nothing, EventArgs.Empty})
+                      End Sub)
+        Assert.Equal("", OnUI(frmMain, Function() Member(Of TextBox)(frmMain, "txtMessage").Text))
     End Sub
 
     <Fact>
@@ -290,6 +296,12 @@ Public Class MessageCenterTests
         ChooseFile(strCopy, "Save")
         Assert.True(WaitFor(Function() File.Exists(strCopy)))
         Assert.Equal("report contents", File.ReadAllText(strCopy))
+        ' A cancelled copy writes nothing.
+        Click(dlgAttachments, "mnuCopy")
+        Dim dlgSave As Form = WaitForForm(Function(f) f.GetType.FullName.Contains("CommonDialog"))
+        PressButton(dlgSave, "Cancel")
+        WaitUntilClosed(dlgSave)
+        Assert.False(WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(AddressOf IsMessageBox) OrElse File.Exists("report.txt"), 3))
         CloseWith(dlgAttachments, "mnuClose")
     End Sub
 
@@ -350,13 +362,13 @@ Public Class MessageCenterTests
 
     <Fact>
     Public Sub N_WinmorChannelsAreAddedUpdatedAndDeleted()
-        File.WriteAllText(strExecutionDirectory & "PublicPMBOs.txt", "K1RMS,14105.0,7050.5" & vbCrLf)
+        File.WriteAllText(strExecutionDirectory & "PublicPMBOs.txt", "K1RMSX,7100.0" & vbCrLf & "K1RMS,14105.0,7050.5" & vbCrLf)
         Click(frmMain, "mnuWinmorChannels")
         Dim dlgChannels As WinmorChannels = WaitForForm(Of WinmorChannels)()
-        Assert.Equal({"K1RMS"}, OnUI(dlgChannels, Function() Member(Of ComboBox)(dlgChannels, "cmbCallSigns").Items.Cast(Of String).ToArray))
+        Assert.Equal({"K1RMSX", "K1RMS"}, OnUI(dlgChannels, Function() Member(Of ComboBox)(dlgChannels, "cmbCallSigns").Items.Cast(Of String).ToArray))
         OnUI(dlgChannels, Sub()
                               Member(Of ComboBox)(dlgChannels, "cmbWMChannelName").Text = "Home"
-                              Member(Of ComboBox)(dlgChannels, "cmbCallSigns").SelectedIndex = 0
+                              Member(Of ComboBox)(dlgChannels, "cmbCallSigns").SelectedIndex = 1
                           End Sub)
         Assert.Equal("14105.0", Field(dlgChannels, "cmbCenterFrequencies"))
         Click(dlgChannels, "btnAdd")
@@ -371,11 +383,25 @@ Public Class MessageCenterTests
         SetText(dlgChannels, "cmbCenterFrequencies", "100.0")
         Click(dlgChannels, "btnUpdate")
         Assert.Equal("Center frequency must be greater than 1800 and less than 54000 KHz", AnswerMessage())
+        Assert.Equal(7050500, objSavedProperties.GetInteger("Home", "Center Frequency", 0))
+        Assert.Equal("Home|", objSavedProperties.GetString("Winmor", "Channel Names", ""))
+
+        ' A second channel, typed in, whose name ends in the first one's.
+        OnUI(dlgChannels, Sub()
+                              Dim cmbName As ComboBox = Member(Of ComboBox)(dlgChannels, "cmbWMChannelName")
+                              cmbName.Text = "MyHome"
+                              GetType(ComboBox).GetMethod("OnTextUpdate", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(cmbName, {EventArgs.Empty})
+                              Member(Of ComboBox)(dlgChannels, "cmbCenterFrequencies").Text = "3585.0"
+                          End Sub)
+        Click(dlgChannels, "btnAdd")
+        Assert.True(WaitFor(Function() objSavedProperties.GetString("Winmor", "Channel Names", "") = "Home|MyHome|"))
 
         SetText(dlgChannels, "cmbWMChannelName", "Home")
         Click(dlgChannels, "btnDelete")
         Assert.True(WaitFor(Function() objSavedProperties.GetString("Home", "Remote Callsign", "none") = "none"))
-        Assert.Equal("", objSavedProperties.GetString("Winmor", "Channel Names", "?"))
+        Assert.Equal("MyHome|", objSavedProperties.GetString("Winmor", "Channel Names", "?"))
+        ' With no name left in the box, there is nothing to delete or update.
+        Assert.Equal({False, False}, OnUI(dlgChannels, Function() {Member(Of Button)(dlgChannels, "btnDelete").Enabled, Member(Of Button)(dlgChannels, "btnUpdate").Enabled}))
         CloseWith(dlgChannels, "btnClose")
     End Sub
 

@@ -62,6 +62,17 @@ Public Class RulesTests
         objExpressDatabase = New ExpressDatabase
         Assert.Equal("", objExpressDatabase.GetRegisterEntry("OLDMID").MessageId)
         Assert.Equal(objFirst.MessageId, objExpressDatabase.GetRegisterEntry(objFirst.MessageId).MessageId)
+
+        ' A save waits while another thread holds the database lock, as a register rewrite does.
+        Dim objThird As RMS_Express.Message = NewMessage("Three", MessagePrecedence.enmBasic, "third", "K2ABC")
+        Dim tskSave As Threading.Tasks.Task
+        SyncLock objDatabaseLock
+            tskSave = Threading.Tasks.Task.Run(Sub() objExpressDatabase.SaveMessage(objThird, "Outbox"))
+            Assert.False(tskSave.Wait(1000))
+            Assert.Equal("", objExpressDatabase.GetRegisterEntry(objThird.MessageId).MessageId)
+        End SyncLock
+        Assert.True(tskSave.Wait(10000))
+        Assert.Equal("Outbox", objExpressDatabase.GetRegisterEntry(objThird.MessageId).Folder)
     End Sub
 
     <Fact>
@@ -109,6 +120,13 @@ Public Class RulesTests
         Assert.Equal(objMessage.MessageDate.ToString("yyyy/MM/dd HH:mm:ss"), objRead.MessageDate.ToString("yyyy/MM/dd HH:mm:ss"))
         Assert.Equal({"notes.txt", "data.bin"}, objRead.Attachments.Select(Function(a) a.FileName).ToArray)
         Assert.Equal(bytBinary, objRead.Attachments(1).Image)
+
+        ' A body whose lines end in bare line feeds keeps its line breaks.
+        Dim objBareLf As RMS_Express.Message = NewMessage("Bare LF", MessagePrecedence.enmBasic, "Line one" & vbLf & "Line two", "K2ABC")
+        Assert.True(objBareLf.EncodeMime())
+        objRead = New RMS_Express.Message With {.Mime = objBareLf.Mime}
+        Assert.True(objRead.DecodeMime())
+        Assert.Equal("Line one" & vbCrLf & "Line two", objRead.Body)
     End Sub
 
     <Fact>
@@ -219,6 +237,31 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub ACompressionFailureIsReportedAndRefused()
+        Dim objCompression As New Compression
+        Dim bytOut() As Byte = Nothing
+        For Each fnCall As Func(Of Boolean) In {Function() objCompression.Decompress(True, New Byte() {}, bytOut),
+                                                Function() objCompression.Compress(True, New Byte() {}, bytOut)}
+            Dim blnResult As Boolean = True
+            Dim thrCall As New Threading.Thread(Sub() blnResult = fnCall())
+            thrCall.Start()
+            AnswerMessage()
+            Assert.True(thrCall.Join(10000))
+            Assert.False(blnResult)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TheViterbiDecoderUsesTheSoftInformationOfWeakSymbols()
+        Dim objViterbi As New Viterbi
+        objViterbi.GenerateMetrics(100, 5, 0, 4)
+        ' Each symbol only 2 steps from the middle, on the right side; zero bytes flush the encoder.
+        Dim bytData() As Byte = GetBytes("CQ de W1AW")
+        Dim bytWeak() As Byte = objViterbi.EncodeBytesToSymbolBits(bytData.Concat({CByte(0), CByte(0)}).ToArray, False).Select(Function(s) CByte(If(s = 1, 130, 126))).ToArray
+        Assert.Equal(bytData, objViterbi.DecodeFromSymbolBits(bytWeak).Take(bytData.Length).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub TheFourierTransformIsUnscaledForwardAndScaledByOneOverNBack()
         Dim objFFT As New WMFFT
         Dim objRandom As New Random(5)
@@ -282,6 +325,21 @@ Public Class RulesTests
             Next
             Assert.Equal(-2, objCodec.Decode(lstSamples.ToArray, fnShape, intType, bytRead))
             Assert.Equal(3, intType)
+
+            ' Heard 5 Hz high, the pilot at the sync point asks the NCO for 5 Hz less.
+            Dim objDemodulate As New WMDemodulate
+            Dim dblI() As Double = {}
+            Dim dblQ() As Double = {}
+            Dim dblPeak, dblCorrection As Double
+            objDemodulate.NCOMixIQ(dblI, dblQ, dblPeak, WMFrameCodec.SampleBytes(lstSamples.ToArray), WMFrameCodec.NCOFrequency + 5, 12000)
+            Assert.True(objDemodulate.AcquireCoarseSymbolFraming(0, dblI, dblQ, dblCorrection))
+            Assert.Equal(-5, dblCorrection, 1)
+        Next
+
+        ' Peaks past the limit are softened alike on both sides.
+        Dim fnSoftClip As Reflection.MethodInfo = GetType(WMModulate).GetMethod("SoftClip", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        For Each intSample As Integer In {15000, 20000, 30000}
+            Assert.Equal(-CInt(fnSoftClip.Invoke(New WMModulate, {intSample, 16000})), CInt(fnSoftClip.Invoke(New WMModulate, {-intSample, 16000})))
         Next
     End Sub
 

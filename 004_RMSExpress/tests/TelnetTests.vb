@@ -192,4 +192,31 @@ Public Class TelnetTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub E_OnlyAnAcceptedMessageIsFiledAsSentADeferredOneStays()
+        Dim strAccepted As String = Outbox("Take this one")
+        Dim strDeferred As String = Outbox("Later please")
+        strRMSRelayHost = "127.0.0.2"
+        Dim thrServer = ScriptedServer(Sub(fnReadUntil, subWrite)
+                                           Dim sbdAnswer As New System.Text.StringBuilder("FS ")
+                                           Dim strLine As String = fnReadUntil("F")
+                                           Do While strLine.StartsWith("FC")
+                                               sbdAnswer.Append(If(strLine.Contains(strAccepted), "+", "="))
+                                               strLine = fnReadUntil("F")
+                                           Loop
+                                           subWrite(sbdAnswer.ToString & vbCr)
+                                           Threading.Thread.Sleep(2000)
+                                           subWrite("FF" & vbCr)
+                                           fnReadUntil("FQ")
+                                       End Sub)
+        Try
+            RunSession("Session End")
+            Assert.True(thrServer.Join(20000))
+            Assert.Equal("Sent Items", objExpressDatabase.GetRegisterEntry(strAccepted).Folder)
+            Assert.Equal("Outbox", objExpressDatabase.GetRegisterEntry(strDeferred).Folder)
+        Finally
+            strRMSRelayHost = "localhost"
+        End Try
+    End Sub
+
 End Class

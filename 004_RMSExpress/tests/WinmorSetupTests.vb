@@ -80,6 +80,16 @@ Public Class WinmorSetupTests
     <Fact>
     Public Sub C_ASerialPortEnablesItsControlsAndUpdateSavesEverySettingButARefusedIcomAddress()
         Dim dlgSetup As WinmorSetup = OpenSetup()
+        ' A port that can't be opened: the two-tone test says so and ends, ready to run again.
+        Choose(dlgSetup, "cmbPlayback", "Virtual Line 2")
+        OnUI(dlgSetup, Sub() Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Add("/dev/ttyNONE"))
+        Choose(dlgSetup, "cmbPTTPort", "/dev/ttyNONE")
+        Click(dlgSetup, "btnTwoTone")
+        Do While WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(AddressOf IsMessageBox), 5)
+            Assert.StartsWith("Serial port setup error", AnswerMessage())
+        Loop
+        Assert.True(OnUI(dlgSetup, Function() Member(Of Button)(dlgSetup, "btnTwoTone").Enabled))
+        OnUI(dlgSetup, Sub() Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Remove("/dev/ttyNONE"))
         ' A port as SerialPort.GetPortNames lists it, where this machine has none.
         OnUI(dlgSetup, Sub() If Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Count = 1 Then Member(Of ComboBox)(dlgSetup, "cmbPTTPort").Items.Add("/dev/ttyS0"))
         Choose(dlgSetup, "cmbPTTPort", "/dev/")

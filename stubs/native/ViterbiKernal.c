@@ -29,7 +29,7 @@ static double normal(double x)
 }
 
 /* Fills mettab with log-likelihood metrics for every quantised level: log2 of the symbol's
- * probability over the mean of both, less bias, rounded, then scaled. Levels 0 and 255 are the
+ * probability over the mean of both, less bias, scaled, then rounded. Levels 0 and 255 are the
  * open tails. */
 int gen_met(int mettab[2][256], int amp, double esn0, double bias, int scale)
 {
@@ -41,7 +41,7 @@ int gen_met(int mettab[2][256], int amp, double esn0, double bias, int scale)
         double p0 = (i == 255 ? 1.0 : normal((hi + 1) / sigma)) - (i == 0 ? 0.0 : normal((lo + 1) / sigma));
         for (bit = 0; bit < 2; bit++) {
             double p = bit ? p1 : p0;
-            double metric = nearbyint(log2(2 * p / (p0 + p1)) - bias);
+            double metric = log2(2 * p / (p0 + p1)) - bias;
             if (p <= 0) metric = -1000;
             mettab[bit][i] = (int)floor(metric * scale + 0.5);
         }
