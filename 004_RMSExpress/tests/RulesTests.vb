@@ -237,21 +237,6 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub ACompressionFailureIsReportedAndRefused()
-        Dim objCompression As New Compression
-        Dim bytOut() As Byte = Nothing
-        For Each fnCall As Func(Of Boolean) In {Function() objCompression.Decompress(True, New Byte() {}, bytOut),
-                                                Function() objCompression.Compress(True, New Byte() {}, bytOut)}
-            Dim blnResult As Boolean = True
-            Dim thrCall As New Threading.Thread(Sub() blnResult = fnCall())
-            thrCall.Start()
-            AnswerMessage()
-            Assert.True(thrCall.Join(10000))
-            Assert.False(blnResult)
-        Next
-    End Sub
-
-    <Fact>
     Public Sub TheViterbiDecoderUsesTheSoftInformationOfWeakSymbols()
         Dim objViterbi As New Viterbi
         objViterbi.GenerateMetrics(100, 5, 0, 4)

@@ -219,4 +219,19 @@ Public Class TelnetTests
         End Try
     End Sub
 
+    ''' <summary>Run on the program's own thread: a message box on a thread of the test's own would take over Mono's marshalling to the UI.</summary>
+    <Fact>
+    Public Sub F_ACompressionFailureIsReportedAndRefused()
+        Dim objCompression As New Compression
+        Dim bytOut() As Byte = Nothing
+        For Each fnCall As Func(Of Boolean) In {Function() objCompression.Decompress(True, New Byte() {}, bytOut),
+                                                Function() objCompression.Compress(True, New Byte() {}, bytOut)}
+            Dim blnResult As Boolean = True
+            Dim objDone As IAsyncResult = frmMain.BeginInvoke(New Action(Sub() blnResult = fnCall()))
+            AnswerMessage()
+            Assert.True(objDone.AsyncWaitHandle.WaitOne(10000))
+            Assert.False(blnResult)
+        Next
+    End Sub
+
 End Class
