@@ -114,8 +114,7 @@ Public Class MessageEditor
         objMessage.Sender = strMyCallsign
         objMessage.Source = strMyCallsign
         objMessage.Subject = txtSubject.Text.Trim
-        ' Mono's TextBox ends a typed line with LF alone.
-        objMessage.Body = txtBody.Text.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+        objMessage.Body = txtBody.Text
         objMessage.MessageDate = Date.UtcNow
         objMessage.Attachments.AddRange(lstAttachments)
         objExpressDatabase.SaveMessage(objMessage, strFolder)

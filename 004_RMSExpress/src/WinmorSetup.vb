@@ -79,14 +79,11 @@ Public Class WinmorSetup
                         ' The wait loop below blocks the UI thread, so the form is repainted here
                         ' to show the salmon colour while transmitting.
                         Me.Refresh()
-                        ' PTT stays keyed until the buffer stops, then is dropped. blnKeyPTTTested
-                        ' is set only when this path completes.
+                        ' PTT stays keyed until the buffer stops; the Finally below drops it.
+                        ' blnKeyPTTTested is set only when this path completes.
                         Do While bufPlayback.Status.Playing
                             Threading.Thread.Sleep(100)
                         Loop
-                        KeyPTT(False)
-                        btnTwoTone.Enabled = True                         'Re-enable the button
-                        btnTwoTone.BackColor = System.Drawing.SystemColors.Control
                         blnKeyPTTTested = True                            'Mark the PTT line as tested so record can be saved
                         Exit Sub
                     End If
