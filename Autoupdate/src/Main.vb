@@ -150,7 +150,7 @@ Public Class Main
     Private Sub objFTP_OnEndTransfer(ByVal sender As Object, ByVal e As nsoftware.IPWorks.FtpEndTransferEventArgs) Handles objFTP.OnEndTransfer
         blnDownloadComplete = True
         intTotalBytesDownloaded += intBytesDownloaded
-        WriteLog("File: " & objFTP.LocalFile.ToString & " Downloaded.")
+        WriteLog("File: " & objFTP.LocalFile & " Downloaded.")
     End Sub
 
 
