@@ -13,7 +13,7 @@ mkdir -p "$HOME/Desktop"
 RUNNER=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 : > test-results.txt
 for tests in Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \
-             002_ViterbiEncoderLibrary/tests/bin/Debug/net48/ViterbiEncoderLibrary.Tests.dll \
+             ViterbiEncoderLibrary/tests/bin/Debug/net48/ViterbiEncoderLibrary.Tests.dll \
              004_RMSExpress/tests/bin/Debug/net48/RMSExpress.Tests.exe; do
     # A test folder that holds its own copy of the runner is run with it (the program under test
     # keeps its data beside the executable that runs it).
