@@ -175,7 +175,7 @@ namespace ViterbiEncoderLibrary
             {
                 //First Quadrant Normalised... constant I and increasing Q
                 // First quadrant ends at I = 28, Q = 228
-                bytI = (byte)28; //I is constant here
+                bytI = 28; //I is constant here
                 // Maps the quarter turn linearly onto 28..228 with rounding; an angle of PI/4
                 // gives 28 + 100 = 128.
                 bytQ = (byte)(28 + (int)(0.5 + 200.0 * dblAngle / (System.Math.PI / 2.0)));
@@ -185,14 +185,14 @@ namespace ViterbiEncoderLibrary
                 //Increasing I but constant Q.
                 bytI = (byte)(28 + (int)(0.5 + 200.0 * (dblAngle - System.Math.PI / 2) / (System.Math.PI / 2.0)));
                 // Q stays at 228, so the path runs along the top edge from I = 28 to I = 228.
-                bytQ = (byte)228; //Q is constant here
+                bytQ = 228; //Q is constant here
             }
             else if ((dblAngle >= System.Math.PI) && (dblAngle < 3 * (System.Math.PI / 2.0)))
             {
                 //Oh noes! Third quadrant...
                 //Constant I but decreasing Q.
                 bytQ = (byte)(228 - (int)(0.5 + 200.0 * (dblAngle - System.Math.PI) / (System.Math.PI / 2.0)));
-                bytI = (byte)228; // I is constant here                
+                bytI = 228; // I is constant here                
             }
             else
             {
@@ -201,7 +201,7 @@ namespace ViterbiEncoderLibrary
                 bytI = (byte)(228 - (int)(0.5 + 200.0 * (dblAngle - 3.0 * (System.Math.PI / 2.0))
                                                    / (System.Math.PI / 2.0)));
                 // Heading towards 28...
-                bytQ = (byte)28;
+                bytQ = 28;
             }
         }
     }
