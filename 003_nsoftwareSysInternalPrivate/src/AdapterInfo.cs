@@ -40,8 +40,8 @@ namespace nsoftware.Sys.Internal.Private
         /// Both lease fields default to the string form of this fixed tick count, so readers get a
         /// parseable time even when no lease was reported.
         /// </summary>
-        public string LeaseObtained = new DateTime(621355968000000000L).ToString();
-        public string LeaseExpires = new DateTime(621355968000000000L).ToString();
+        public string LeaseObtained = new DateTime(IP_ADAPTER_INFO.DATE_OFFSET).ToString();
+        public string LeaseExpires = new DateTime(IP_ADAPTER_INFO.DATE_OFFSET).ToString();
 
         public int ZoneId = 0;
 

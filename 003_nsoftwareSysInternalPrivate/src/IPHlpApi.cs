@@ -402,7 +402,7 @@ namespace nsoftware.Sys.Internal.Private
         public uint OnLinkPrefixLength
         {
             // Only the low byte is read, because a prefix length never exceeds 128.
-            get { return (uint)ReadByte(posOnLinkPrefixLength); }
+            get { return ReadByte(posOnLinkPrefixLength); }
         }
     }
 	
@@ -742,8 +742,6 @@ namespace nsoftware.Sys.Internal.Private
                 // Each entry is a view into this object's buffer and does not own memory. It stays
                 // valid only while this IP_INTERFACE_INFO keeps its buffer.
                 adapterMap[i] = new IP_ADAPTER_INDEX_MAP(false, temp);
-
-                String foo = adapterMap[i].Name;
             }
         }
 
@@ -844,11 +842,11 @@ namespace nsoftware.Sys.Internal.Private
                     {
                         // The cast passes the entry's native pointer, so the API receives the
                         // IP_ADAPTER_INDEX_MAP in place inside the interface buffer.
-                        ret = (int)CIPHlpAPI.IpReleaseAddress((IntPtr)info.Adapter[i]);
+                        ret = CIPHlpAPI.IpReleaseAddress((IntPtr)info.Adapter[i]);
                     }
                     else
                     {
-                        ret = (int)CIPHlpAPI.IpRenewAddress((IntPtr)info.Adapter[i]);
+                        ret = CIPHlpAPI.IpRenewAddress((IntPtr)info.Adapter[i]);
                     }
                     if (ret != 0) throw new CSystemException(ret);
                     return;

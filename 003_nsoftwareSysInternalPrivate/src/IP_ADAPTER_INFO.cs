@@ -16,7 +16,7 @@ namespace nsoftware.Sys.Internal.Private
 		public static int posDescription		= posAdapterName + MAX_ADAPTER_NAME_LENGTH + 4;	// char[MAX_ADAPTER_DESCRIPTION_LENGTH + 4]
 		public static int posAddressLength		= posDescription + MAX_ADAPTER_DESCRIPTION_LENGTH + 4;	// uint
 		public static int posAddress			= posAddressLength + 4;	// byte[8]
-		public static int posIndex				= posAddress + 8;
+		public static int posIndex				= posAddress + MAX_ADAPTER_ADDRESS_LENGTH;
 		public static int posAdapterType		= posIndex + 4;
 		public static int posDhcpEnabled		= posAdapterType + 4;
 		public static int posCurrentIpAddress	= posDhcpEnabled + PTR_SIZE;

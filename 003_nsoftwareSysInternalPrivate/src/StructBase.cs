@@ -134,7 +134,7 @@ namespace nsoftware.Sys.Internal.Private
 			
 			length = Math.Min(value.Length, ansi ? length : length / CHAR_WIDTH);
 
-			IntPtr head = new IntPtr(((IntPtr)ptr).ToInt64() + offset);
+			IntPtr head = new IntPtr(ptr.ToInt64() + offset);
 			if(ansi)
 			{
 				for(int i=0; i < length; i++)
@@ -181,7 +181,7 @@ namespace nsoftware.Sys.Internal.Private
 			if(offset + length > Size)
 				length = Size - offset;	//don't allow reading outside of bounds.
 			if(length == 0) return "";
-			IntPtr head = new IntPtr(((IntPtr)ptr).ToInt64() + offset);
+			IntPtr head = new IntPtr(ptr.ToInt64() + offset);
 			if(ansi) 
 			{
 				return ReadCHARString(head, length);
@@ -264,7 +264,7 @@ namespace nsoftware.Sys.Internal.Private
 
 			length = Math.Min(value.Length, length);
 
-			IntPtr head = new IntPtr(((IntPtr)ptr).ToInt64() + offset);
+			IntPtr head = new IntPtr(ptr.ToInt64() + offset);
 			Marshal.Copy(value,0,head,length);
 		}
 		protected byte[] ReadBString(int offset, int length)
@@ -272,7 +272,7 @@ namespace nsoftware.Sys.Internal.Private
 			if(offset + length > Size)
 				length = Size - offset;	//don't allow reading outside of bounds
 			if(length == 0) return new byte[0];
-			IntPtr head = new IntPtr(((IntPtr)ptr).ToInt64() + offset);
+			IntPtr head = new IntPtr(ptr.ToInt64() + offset);
 			byte[] data = new byte[length];
 			Marshal.Copy(head,data,0,length);
 			return data;
@@ -287,7 +287,7 @@ namespace nsoftware.Sys.Internal.Private
 			{
 				throw new Exception("Cannot read structure: offset plus length is out of bounds.");
 			}
-			return new IntPtr(((IntPtr)ptr).ToInt64() + offset);
+			return new IntPtr(ptr.ToInt64() + offset);
 		}
 		protected void WriteIntPtr(int offset, IntPtr ptr)
 		{

@@ -11,7 +11,7 @@ namespace nsoftware.Sys.Internal.Private {
 
     #region Native WIN32 and WINCE API constants
 
-    private const string STRING0 = "";
+    private const string EMPTY_STRING = "";
 
     #endregion
 
@@ -42,7 +42,7 @@ namespace nsoftware.Sys.Internal.Private {
       UInt16 version = 0x101;
       // Winsock must be started before the lookup. Version 0x101 asks for 1.1, with the low byte
       // as major and the high byte as minor.
-      int error = WSAStartup(version, (IntPtr) (StructBase) wsadata);
+      int error = WSAStartup(version, wsadata);
       if (error != 0) {
         throw new CSystemException(WSAGetLastError());
       }
@@ -68,7 +68,7 @@ namespace nsoftware.Sys.Internal.Private {
     public static servent GetServiceByPort(int port, string protocol) {
       WSADATA wsadata = new WSADATA();
       UInt16 version = 0x101;
-      int error = WSAStartup(version, (IntPtr) (StructBase) wsadata);
+      int error = WSAStartup(version, wsadata);
       if (error != 0) {
         throw new CSystemException(WSAGetLastError());
       }
@@ -98,10 +98,10 @@ namespace nsoftware.Sys.Internal.Private {
     /// </summary>
     public static string GetAliases(servent sv) {
       if ((IntPtr) sv.aliases == IntPtr.Zero)
-        return STRING0;
+        return EMPTY_STRING;
       IntPtr list = (IntPtr) sv.aliases;
       IntPtr curr = Marshal.ReadIntPtr(list);
-      string ret = STRING0;
+      string ret = EMPTY_STRING;
       while (curr != IntPtr.Zero) {
         ret += ret.Length > 0 ? " " : "";
         ret += ReadCString(curr);
