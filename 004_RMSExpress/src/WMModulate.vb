@@ -35,7 +35,7 @@ Public Class WMModulate
         Dim dblFSKQCos(intSPSym - 1) As Double
 
         Dim fourierTransform As New WMFFT
-        Dim LngAudio As Integer
+        Dim intAudio As Integer
         Dim LoopCount As Integer
         Dim LoopCount2, bytMask As Byte
         Dim Instance As Integer
@@ -54,13 +54,13 @@ Public Class WMModulate
 
             ' Windowed like the PSK symbols; the negative copy below is the same symbol with its
             ' phase turned 180 degrees.
-            LngAudio = CInt(dblFSKQCos(LoopCount) * WMGlobals.intPeakAmplitude * dblRRCosWindow(LoopCount))
+            intAudio = CInt(dblFSKQCos(LoopCount) * WMGlobals.intPeakAmplitude * dblRRCosWindow(LoopCount))
 
-            aryFSKSQPk(2 * LoopCount) = CByte(LngAudio And &HFF)
-            aryFSKSQPk(1 + 2 * LoopCount) = CByte((LngAudio And &HFF00) \ 256)
+            aryFSKSQPk(2 * LoopCount) = CByte(intAudio And &HFF)
+            aryFSKSQPk(1 + 2 * LoopCount) = CByte((intAudio And &HFF00) \ 256)
 
-            aryFSKSQNg(2 * LoopCount) = CByte((0 - LngAudio) And &HFF)
-            aryFSKSQNg(1 + 2 * LoopCount) = CByte(((0 - LngAudio) And &HFF00) \ 256)
+            aryFSKSQNg(2 * LoopCount) = CByte((0 - intAudio) And &HFF)
+            aryFSKSQNg(1 + 2 * LoopCount) = CByte(((0 - intAudio) And &HFF00) \ 256)
         Next
 
         ' Now make the leader, alternating the phase of each symbol; the last symbol is always the positive one
@@ -149,16 +149,16 @@ Public Class WMModulate
                 ' 32-sample linear ramps: the first symbol rises from 0 and the last falls to 0 at
                 ' sample 255 (sample 224 is scaled by 31/32). These samples are not clipped.
                 If Instance = 0 And LoopCount < 32 Then
-                    LngAudio = CInt(dblFSKQCos(LoopCount) * (LoopCount / 32) * WMGlobals.intPeakAmplitude)
+                    intAudio = CInt(dblFSKQCos(LoopCount) * (LoopCount / 32) * WMGlobals.intPeakAmplitude)
 
                 ElseIf Instance = 3 And LoopCount > 255 - 32 Then
-                    LngAudio = CInt(dblFSKQCos(LoopCount) * ((255 - LoopCount) / 32) * WMGlobals.intPeakAmplitude)
+                    intAudio = CInt(dblFSKQCos(LoopCount) * ((255 - LoopCount) / 32) * WMGlobals.intPeakAmplitude)
 
                 Else
-                    LngAudio = CInt(dblFSKQCos(LoopCount) * WMGlobals.intPeakAmplitude)
+                    intAudio = CInt(dblFSKQCos(LoopCount) * WMGlobals.intPeakAmplitude)
                 End If
-                aryWaveData(intWavePtr) = CByte(LngAudio And &HFF)
-                aryWaveData(intWavePtr + 1) = CByte((LngAudio And &HFF00) \ 256)
+                aryWaveData(intWavePtr) = CByte(intAudio And &HFF)
+                aryWaveData(intWavePtr + 1) = CByte((intAudio And &HFF00) \ 256)
                 intWavePtr += 2
             Next
 
@@ -322,11 +322,11 @@ Public Class WMModulate
         Next
 
         If WMGlobals.blnEnableTestWaveFile Then
-            objWave.WriteRIFF(strFilename, 12000, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
+            objWave.WriteRIFF(strFilename, intSampleRate, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
         End If
 
         ' The stream always gets 12000 Hz 16-bit audio, whether or not the test file was written.
-        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, aryFSKSymbolBytes)
+        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, intSampleRate, 16, aryFSKSymbolBytes)
     End Function
 
     ''' <summary>
@@ -454,10 +454,10 @@ Public Class WMModulate
             Next
 
             If WMGlobals.blnEnableTestWaveFile = True Then
-                objWave.WriteRIFF(strFilename, 12000, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
+                objWave.WriteRIFF(strFilename, intSampleRate, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
             End If
 
-            Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, aryFSKSymbolBytes)
+            Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, intSampleRate, 16, aryFSKSymbolBytes)
 
         Catch ex As Exception
             WMLogs.Exception("[ModNCar4PSKTCMIFFT] Err: " & ex.ToString)
@@ -624,10 +624,10 @@ Public Class WMModulate
         Next
 
         If WMGlobals.blnEnableTestWaveFile Then
-            objWave.WriteRIFF(strFilename, 12000, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
+            objWave.WriteRIFF(strFilename, intSampleRate, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
         End If
 
-        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, aryFSKSymbolBytes)
+        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, intSampleRate, 16, aryFSKSymbolBytes)
     End Function
 
     ''' <summary>
@@ -741,10 +741,10 @@ Public Class WMModulate
         Next
 
         If WMGlobals.blnEnableTestWaveFile Then
-            objWave.WriteRIFF(strFilename, 12000, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
+            objWave.WriteRIFF(strFilename, intSampleRate, 16, aryFSKSymbolBytes) ' Test waveform file for verification.
         End If
 
-        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, aryFSKSymbolBytes)
+        Return objWave.WriteRIFFStream(WMGlobals.memWaveStream, intSampleRate, 16, aryFSKSymbolBytes)
 
     End Function
 
@@ -866,8 +866,8 @@ Public Class WMModulate
         If strID.IndexOf("-") <> -1 Then strID = strID.Substring(0, strID.IndexOf("-")).Trim
 
         ' Phase increments per sample at 12 kHz: key tone 1687.5 Hz, gap tone 1312.5 Hz (for VOX keying)
-        dblCarFreq = 2 * PI * 1687.5 / 12000
-        dblCarDAmp = 2 * PI * 1312.5 / 12000
+        dblCarFreq = 2 * PI * 1687.5 / intSampleRate
+        dblCarDAmp = 2 * PI * 1312.5 / intSampleRate
 
         ' 640 / 12000 is about 53.3 ms per dit.
         IntDitLen = 640 ' samples per dit at 12 kHz
@@ -950,10 +950,10 @@ Public Class WMModulate
         Next
 
         If WMGlobals.blnEnableTestWaveFile Then
-            objWave.WriteRIFF(WMGlobals.strWavDirectory & "CWID.wav", 12000, 16, aryEncL) ' Test waveform for validation
+            objWave.WriteRIFF(WMGlobals.strWavDirectory & "CWID.wav", intSampleRate, 16, aryEncL) ' Test waveform for validation
         End If
 
-        objWave.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, aryEncL)
+        objWave.WriteRIFFStream(WMGlobals.memWaveStream, intSampleRate, 16, aryEncL)
 
     End Sub
 
