@@ -68,12 +68,12 @@ Public Class Attachments
             End Try
 
             Dim strTempFile() As String = dlgAttachment.FileName.Split("\"c, "/"c)
-            Dim Attachment As String = strTempFile(strTempFile.Length - 1)
+            Dim strFileName As String = strTempFile(strTempFile.Length - 1)
 
-            Dim Image As New Attachment
-            Image.FileName = Attachment
-            Image.Image = bytBinaryReaderResults
-            aryAttachments.Add(Image)
+            Dim objAttachment As New Attachment
+            objAttachment.FileName = strFileName
+            objAttachment.Image = bytBinaryReaderResults
+            aryAttachments.Add(objAttachment)
 
             ShowAttachmentList()
         End If
@@ -109,9 +109,9 @@ Public Class Attachments
                 End If
                 strTempPath = strCandidate
 
-                Dim fishwrite As IO.BinaryWriter = New System.IO.BinaryWriter(IO.File.Open(strTempPath, System.IO.FileMode.Create))
-                fishwrite.Write(Attachment.Image)
-                fishwrite.Close()
+                Dim objBinaryWriter As IO.BinaryWriter = New System.IO.BinaryWriter(IO.File.Open(strTempPath, System.IO.FileMode.Create))
+                objBinaryWriter.Write(Attachment.Image)
+                objBinaryWriter.Close()
 
                 'Program to execute this attachment
                 OpenWithAssociatedProgram(strTempPath)
@@ -153,9 +153,9 @@ Public Class Attachments
                 objSaveFile.InitialDirectory = objSavedProperties.GetString(Application.ProductName, "Last Attachment Directory", "")
                 If objSaveFile.ShowDialog() <> DialogResult.OK Then Exit Sub
 
-                Dim fishwrite As IO.BinaryWriter = New System.IO.BinaryWriter(IO.File.Open(objSaveFile.FileName, System.IO.FileMode.Create))
-                fishwrite.Write(Attachment.Image)
-                fishwrite.Close()
+                Dim objBinaryWriter As IO.BinaryWriter = New System.IO.BinaryWriter(IO.File.Open(objSaveFile.FileName, System.IO.FileMode.Create))
+                objBinaryWriter.Write(Attachment.Image)
+                objBinaryWriter.Close()
 
                 objSavedProperties.WriteString(Application.ProductName, "Last Attachment Directory", objSaveFile.FileName.Replace(strTarget, ""))
             Catch

@@ -30,7 +30,7 @@ Public Class ExpressDatabase
                     ' within one 150000-wide band.
                     Dim intKey As Integer = (5 - intPrecedence) * 150000 + CInt(pair.Value.CSize)
                     Dim i As Integer = 0
-                    Dim str As String
+                    Dim strKey As String
                     ' Two outbox messages can produce the same key. Bump by one until a free slot
                     ' is found, so the second becomes 151201. A bumped key can then push a later
                     ' message further along.
@@ -38,11 +38,11 @@ Public Class ExpressDatabase
                         ' Padded to nine digits so the string order of the SortedList matches
                         ' numeric order. This holds only while keys stay non-negative and below
                         ' 1,000,000,000.
-                        str = Format(intKey + i, "000000000")
-                        If lstReply.ContainsKey(str) = False Then Exit Do
+                        strKey = Format(intKey + i, "000000000")
+                        If lstReply.ContainsKey(strKey) = False Then Exit Do
                         i += 1
                     Loop
-                    lstReply.Add(str, pair.Key)
+                    lstReply.Add(strKey, pair.Key)
                 End If
             Next
         End SyncLock
@@ -634,12 +634,12 @@ Public Class ExpressDatabase
                 If strLine = "" Then Exit Sub
                 Dim strSplits() As String = strLine.Split(CType(vbSoh, Char))
                 If strSplits.Length >= 4 Then
-                    Dim objRegisterEntry As DestinationEntry
-                    objRegisterEntry.MessageId = strSplits(0)
-                    objRegisterEntry.Priority = strSplits(1)
-                    objRegisterEntry.Destination = strSplits(2)
-                    objRegisterEntry.ForwardedTo = strSplits(3)
-                    lstDestinations.Add(objRegisterEntry)
+                    Dim objLoadedEntry As DestinationEntry
+                    objLoadedEntry.MessageId = strSplits(0)
+                    objLoadedEntry.Priority = strSplits(1)
+                    objLoadedEntry.Destination = strSplits(2)
+                    objLoadedEntry.ForwardedTo = strSplits(3)
+                    lstDestinations.Add(objLoadedEntry)
                 End If
             Loop
 

@@ -127,8 +127,8 @@ Public Class Message
           For Each strAddress As String In lstToAddresses
                sb.Append("To: " & strAddress & vbCrLf)
           Next
-          For Each stAddress As String In lstCcAddresses
-               sb.Append("Cc: " & stAddress & vbCrLf)
+          For Each strAddress As String In lstCcAddresses
+               sb.Append("Cc: " & strAddress & vbCrLf)
           Next
           sb.Append("Subject: " & Me.Subject & vbCrLf)
           sb.Append("Mbo: " & Me.Source & vbCrLf)
@@ -479,7 +479,7 @@ Public Class Message
                     For intCtr = 0 To 5
                          bytFormatted(intPosition) = bytCompressed(intCtr)
                          intPosition += 1
-                         intRunningCRC += CType(bytCompressed(intCtr), Integer)
+                         intRunningCRC += bytCompressed(intCtr)
                     Next
                End If
 
@@ -512,7 +512,7 @@ Public Class Message
 
                          For intCtr2 As Integer = 0 To intCtr
                               bytFormatted(intPosition) = bytCompressed(intCount)
-                              intRunningCRC += CType(bytCompressed(intCount), Integer)
+                              intRunningCRC += bytCompressed(intCount)
                               intPosition += 1
                               intCount += 1
                          Next
@@ -608,13 +608,13 @@ Public Class Message
           lstToAddresses.Clear()
           lstCcAddresses.Clear()
 
-          Dim adrr() As String = Regex.Split(Me.Header.Replace("," & vbCrLf & " ", ";"), vbCrLf)
+          Dim strHeaderLines() As String = Regex.Split(Me.Header.Replace("," & vbCrLf & " ", ";"), vbCrLf)
           Dim adrrTo() As String
           Dim strTo As String
           Dim adrrCc() As String
           Dim strCc As String
 
-          For Each strLine As String In adrr
+          For Each strLine As String In strHeaderLines
                If strLine.StartsWith("From:") Then
                     Me.Sender = ReformatAddress(Trim(strLine.Substring(5)))
                ElseIf strLine.StartsWith("Sender:") Then

@@ -182,7 +182,6 @@ Public Class Telnet
     Private Sub B2InboundProposal(ByVal strText As String, Optional ByVal blnNew As Boolean = False)
         ' Receive a B2 proposal from the other host
         Static objProposals As New List(Of String)
-        Dim strProposalLine As String
 
         If blnNew Then
             intCheckSum = 0
@@ -241,7 +240,6 @@ Public Class Telnet
             ' If nothing is wanted, no binary data follows, so wait for the remote's next command.
             If intInboundMessageCount > 0 Then
                 intInboundProposalIndex = 0
-                strProposalLine = objProposals(0)
                 StateChange(B2States.ReceivingB2Messages)
             Else
                 StateChange(B2States.WaitingForNewCommand)
@@ -361,7 +359,6 @@ Public Class Telnet
             intProposed += 1
             Dim strResult As String = msgOut.B2Proposal
             If strResult <> "" Then
-                Dim strParts() As String = strResult.Split(" "c)
                 Dim chrNext As Char
                 For Each chrNext In strResult
                     intCheckSum += Asc(chrNext)
@@ -524,7 +521,6 @@ Public Class Telnet
     End Function
 
     Private Sub DataToSend(ByVal strOutput As String)
-        Dim enc As New ASCIIEncoding
         DataToSend(GetBytes(strOutput))
     End Sub
 
@@ -671,7 +667,6 @@ ErrorHandler:
             Case ELinkStates.Callsign
                 ' InStr returns a position, and any nonzero value counts as True.
                 If InStr(strTempText, "Callsign", CompareMethod.Text) Then
-                    Dim enc As New ASCIIEncoding
                     objTCPPort.Send(GetBytes("." & strMyCallsign & vbCr))
                     TelnetLog("   " + strMyCallsign + vbCrLf)
                     enmState = ELinkStates.Password
@@ -679,7 +674,6 @@ ErrorHandler:
                 End If
             Case ELinkStates.Password
                 If InStr(strTempText, "Password", CompareMethod.Text) Then
-                    Dim enc As New ASCIIEncoding
                     If IsMARSCallsign(strMyCallsign) Then
                         objTCPPort.Send(GetBytes("MARS_PASSWORD_PLACEHOLDER" & vbCr))
                         TelnetLog("   ***********" + vbCrLf)

@@ -10,8 +10,8 @@ Public Class Viterbi
     Private aryMettab(1, 255) As Integer
     Private dblSQRT2 As Double = Math.Sqrt(2)
     Private dblLog2E As Double = 1.4426950408889634
-    Private bytPolyA As Integer = &H6D
-    Private bytPolyB As Integer = &H4F
+    Private intPolyA As Integer = &H6D
+    Private intPolyB As Integer = &H4F
     ''' <summary>
     ''' Quantized zero level: a 0 symbol is expected near 128 - amplitude and a 1 symbol near 128 +
     ''' amplitude.
@@ -73,8 +73,7 @@ Public Class Viterbi
     End Sub
 
     Private Function Normal(ByVal dblX As Double) As Double
-        Dim dblY As Double = 0.5 + 0.5 * Erf(dblX / dblSQRT2)
-        Return dblY
+        Return 0.5 + 0.5 * Erf(dblX / dblSQRT2)
     End Function
 
 
@@ -117,9 +116,7 @@ Public Class Viterbi
     End Function
 
     Private Function Log2(ByVal dblX As Double) As Double
-        Dim dblY As Double
-        dblY = Math.Log(dblX) / dblLn2
-        Log2 = dblY
+        Return Math.Log(dblX) / dblLn2
     End Function
 
 
@@ -353,7 +350,6 @@ Public Class Viterbi
         Dim intSymState As Integer = 0                   ' Accumulated symbol state
         Dim i As Integer = 0                             ' index of the input byte
         Dim intBits As Integer                           ' Number of input bits
-        Dim bytCurData As Byte                           ' Temp data byte
         Dim bytSymMask As Byte = 1
 
         '******** encode the message input
@@ -368,8 +364,8 @@ Public Class Viterbi
 
                 ' Parity of the masked window is the modulo-2 sum of the taps; the polyA symbol
                 ' comes first, matching the first symbol in the decoder's branch index.
-                bytSymbols(i * 16 + 2 * (7 - intBits)) = bytPartab(intSymState And bytPolyA)
-                bytSymbols(i * 16 + 2 * (7 - intBits) + 1) = bytPartab(intSymState And bytPolyB)
+                bytSymbols(i * 16 + 2 * (7 - intBits)) = bytPartab(intSymState And intPolyA)
+                bytSymbols(i * 16 + 2 * (7 - intBits) + 1) = bytPartab(intSymState And intPolyB)
             Next intBits
 
         Next i

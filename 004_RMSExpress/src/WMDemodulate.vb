@@ -203,9 +203,9 @@ Public Class WMDemodulate
         Dim dblTemp As Double
         Dim dblMaxCorr, dblSum42 As Double
         Dim dblUpSum, dblDownSum As Double
-        Dim dblSQ42Ratio As Double
+        Dim dblSum35 As Double
         Dim intBestbin As Integer
-        Dim dblsum53 As Double
+        Dim dblSum53 As Double
 
         ' These are the capture range converted to 1024-point bins around bin 128. For example, a
         ' capture range of 200 gives 200 * 1024 / 12000 = 17.07, so bins 111 to 145.
@@ -285,12 +285,12 @@ Public Class WMDemodulate
 
             dblSum42 = dblFFTOut(intBestbin - 4) + dblFFTOut(intBestbin + 4)
 
-            dblsum53 = dblFFTOut(intBestbin - 5) + dblFFTOut(intBestbin + 3)
-            dblSQ42Ratio = dblFFTOut(intBestbin - 3) + dblFFTOut(intBestbin + 5)
+            dblSum53 = dblFFTOut(intBestbin - 5) + dblFFTOut(intBestbin + 3)
+            dblSum35 = dblFFTOut(intBestbin - 3) + dblFFTOut(intBestbin + 5)
 
             ' This is a power-weighted centroid of the three tone pairs around the best bin. Equal
             ' outer weights, such as 1, 2, 1, give exactly intBestbin.
-            dblPilotBin = ((dblsum53 * (intBestbin - 1)) + (dblSum42 * intBestbin) + (dblSQ42Ratio * (intBestbin + 1))) / (dblsum53 + dblSum42 + dblSQ42Ratio)
+            dblPilotBin = ((dblSum53 * (intBestbin - 1)) + (dblSum42 * intBestbin) + (dblSum35 * (intBestbin + 1))) / (dblSum53 + dblSum42 + dblSum35)
 
             If dblPilotBin < intLowerLimit Or dblPilotBin > intUpperLimit Then
                 ' *** If the estimated pilot is outside the design envelope
@@ -352,8 +352,6 @@ Public Class WMDemodulate
         Dim intStartCarBin As Integer
         Dim intStopCarBin As Integer
         Dim intOffset As Integer = 0
-
-        Dim strTempString As String = ""
 
         Dim intSymbolCtr As Integer
 
@@ -536,12 +534,11 @@ Public Class WMDemodulate
         ' *** centered on sliding sample phases.  This maintains timing
         ' *** synchronization by compensating for clock rate differences.
 
-        Dim dblOrigPhase, dblTestPhase, dblPhaseStep As Double
+        Dim dblTestPhase, dblPhaseStep As Double
         Dim dblCorrelation As Double
         Dim dblCurrentPhase(0), dblCurMag(0) As Double
         Dim intMaxCorrelationPtr As Integer
         Dim dblMaxCorr As Double
-        Dim dblPeakCorrelation As Double
 
         dblPhaseStep = (intCarBin * Math.PI / (SampPerSym \ 2))
 
@@ -670,7 +667,6 @@ Public Class WMDemodulate
 
     Private Function ExtractEnvelope(ByRef intPtr As Integer, ByRef dblI() As Double, ByRef dblQ() As Double) As Integer
 
-        Dim wm As New WMWaveTools
         Dim dblMeanPower As Double = 1000000
         Dim dblTestPower As Double
         Dim dblPeakPower As Double
@@ -756,7 +752,7 @@ Public Class WMDemodulate
 
         Dim intPointerTemp As Integer
 
-        Dim dblPhaseError, dblIncr, dblTotalIncr As Double
+        Dim dblIncr As Double
         Dim intTotalOffset As Integer
         Dim intFrameType As Integer
 
@@ -865,12 +861,12 @@ Public Class WMDemodulate
                                                 ByRef dblQ() As Double, _
                                                 ByVal intMaxSymbolCnt As Integer) As Double
 
-        Dim dblPhaseAvgError, dblIncr2, dblRemainder, dblDeltaPhase As Double
+        Dim dblPhaseAvgError, dblRemainder, dblDeltaPhase As Double
         Dim intNumOfSymbols As Integer
         Dim intPointer As Integer
         Dim intGoodIncrements As Integer
         Dim dblPreviousPhases(0), dblCurrentPhases(0), dblCurMag(0) As Double
-        Dim dblPhaseRef, dblIncr As Double
+        Dim dblIncr As Double
 
         intNumOfSymbols = Math.Min(intMaxSymbolCnt, Math.Floor((dblI.Length - intPtr) / SampPerSym))
         dblPhaseAvgError = 0
@@ -947,12 +943,12 @@ Public Class WMDemodulate
                                                 ByVal intMaxSymbolCnt As Integer, _
                                                 ByVal intPhases As Integer) As Double
 
-        Dim dblPhaseAvgError, dblIncr2, dblRemainder, dblDeltaPhase As Double
+        Dim dblPhaseAvgError, dblRemainder, dblDeltaPhase As Double
         Dim intNumOfSymbols As Integer
         Dim intPointer As Integer
         Dim intGoodIncrements As Integer
         Dim dblPreviousPhases(0), dblCurrentPhases(0), dblCurMag(0) As Double
-        Dim dblPhaseRef, dblIncr As Double
+        Dim dblIncr As Double
 
         intNumOfSymbols = Math.Min(intMaxSymbolCnt, Math.Floor((dblI.Length - intPtr) / SampPerSym))
         dblPhaseAvgError = 0

@@ -92,22 +92,22 @@ Public Class Winmor
             ' 0 or more means send, using the value as the offset passed to B2Output. -1 means
             ' rejected, and the message is filed as sent. Any other value, such as a deferral
             ' (-2), is only logged and the message stays in the outbox.
-            Dim i As Integer = lstAcceptance.Item(intIndex1)
+            Dim intStreamIndex As Integer = lstAcceptance.Item(intIndex1)
             Dim objOutboundMessage As Message = lstPendingOutboundMessages(intIndex1)
-            If i >= 0 Then
-                Dim b() As Byte = objOutboundMessage.B2Output(i)
+            If intStreamIndex >= 0 Then
+                Dim bytOutBound() As Byte = objOutboundMessage.B2Output(intStreamIndex)
                 ' Output shorter than 6 bytes is treated as an encoding failure and ends the link.
-                If b.Length < 6 Then
-                    WinmorLog("*** Protocol error - Message Id: " & objOutboundMessage.MessageId & " Offset: " & i.ToString & " Failure to encode B2 format..." & vbCrLf)
+                If bytOutBound.Length < 6 Then
+                    WinmorLog("*** Protocol error - Message Id: " & objOutboundMessage.MessageId & " Offset: " & intStreamIndex.ToString & " Failure to encode B2 format..." & vbCrLf)
                     enmState = ELinkStates.Disconnecting
                     objWMInterface.NormalDisconnect()
                     Exit Sub
                 End If
                 WinmorLog("*** Sending " & objOutboundMessage.MessageId & "..." & vbCrLf)
-                objWMInterface.DataToSend(b)
+                objWMInterface.DataToSend(bytOutBound)
                 WMGlobals.blnSendingB2Message = True
                 StateChange(B2States.WaitingForAcknowledgement)
-            ElseIf i = -1 Then
+            ElseIf intStreamIndex = -1 Then
                 WinmorLog("***  Message Id: " & objOutboundMessage.MessageId & " Rejected, move to sent Items folder." & vbCrLf)
                 Globals.objExpressDatabase.ChangeFolder(objOutboundMessage.MessageId, "Sent Items")
             Else
@@ -171,9 +171,9 @@ Public Class Winmor
                 Exit Sub
             End If
             lstInboundProposals.Add(strText)
-            Dim b As Char
-            For Each b In strText
-                intCheckSum += Asc(b)
+            Dim chrNext As Char
+            For Each chrNext In strText
+                intCheckSum += Asc(chrNext)
             Next
             ' Each proposal line counts its terminating carriage return (13), because the sender's
             ' sum covers the line as transmitted. B2OutboundProposal adds the same 13 for the CR
@@ -220,7 +220,6 @@ Public Class Winmor
             Send(sbdResponse.ToString, True)
             If intInboundMessageCount > 0 Then
                 intInboundProposalIndex = 0
-                Dim strNew As String = lstInboundProposals.Item(0)
                 StateChange(B2States.ReceivingB2Messages)
                 ' Any partly built inbound message is dropped so the binary parser starts clean on
                 ' the next message.
@@ -395,15 +394,14 @@ Public Class Winmor
             If intMessagesToSend = 1 Then blnMaxReached = False
             If blnMaxReached Then Exit For
             intProposed += 1
-            Dim s As String = objOutboundMessage.B2Proposal
-            If s = "" Then Continue For
-            Dim strProposal() As String = s.Split(" ")
-            Dim strChar As Char
-            For Each strChar In s
-                intCheckSum += Asc(strChar)
+            Dim strResult As String = objOutboundMessage.B2Proposal
+            If strResult = "" Then Continue For
+            Dim chrNext As Char
+            For Each chrNext In strResult
+                intCheckSum += Asc(chrNext)
             Next
             intCheckSum += 13
-            Send(s)
+            Send(strResult)
         Next
         ' The negated sum is masked to its low byte and padded to two hex digits. A sum of 4660
         ' gives "CC", and a low byte of &HA gives "0A".
@@ -427,12 +425,12 @@ Public Class Winmor
 
         Dim lstResult As New List(Of Integer)
         Dim sbdNumber As New StringBuilder
-        Dim s As Char
+        Dim chrDigit As Char
         ' Examples: "FS +-=" gives [0, -1, -2], and "FS +!250-" gives [0, 250, -1]. A "!" adds no
         ' entry of its own; the digits after it form one entry. Characters outside the cases, such
         ' as "F", "S" and spaces, are ignored.
-        For Each s In strText
-            Select Case s
+        For Each chrDigit In strText
+            Select Case chrDigit
                 Case "+"c, "H"c, "Y"c
                     If sbdNumber.Length > 0 Then
                         ' The digit text is converted implicitly to Integer, so a run of digits
@@ -460,7 +458,7 @@ Public Class Winmor
                     End If
                     sbdNumber.Length = 0
                 Case "0"c, "1"c, "2"c, "3"c, "4"c, "5"c, "6"c, "7"c, "8"c, "9"c
-                    sbdNumber.Append(s)
+                    sbdNumber.Append(chrDigit)
             End Select
         Next
         If sbdNumber.Length > 0 Then lstResult.Add(sbdNumber.ToString)
@@ -482,16 +480,16 @@ Public Class Winmor
     Private Sub btnStart_Click(ByVal sender As System.Object, _
                                ByVal e As System.EventArgs) Handles btnStart.Click
 
-        Dim intKHz As Integer
+        Dim intHertz As Integer
 
         If IsValidRadioCallsign(cmbCallsigns.Text) = False Then
             MsgBox(cmbCallsigns.Text & " is not a valid radio callsign...", MsgBoxStyle.Information)
             cmbCallsigns.Focus()
             Exit Sub
         End If
-        intKHz = KHzToHz(cmbCenterFrequencies.Text)
+        intHertz = KHzToHz(cmbCenterFrequencies.Text)
         ' The accepted range is 1.8 to 54 MHz, given in Hz.
-        If intKHz < 1800000 Or intKHz > 54000000 Then
+        If intHertz < 1800000 Or intHertz > 54000000 Then
             MsgBox("Not a valid frequency. Select frequency from selected RMS or enter a frequency between 1800.0 and 54000.0 KHz.", MsgBoxStyle.Information)
             cmbCenterFrequencies.Focus()
             Exit Sub
@@ -566,7 +564,7 @@ Public Class Winmor
                     cmbCenterFrequencies.Items.Clear()
                     cmbCenterFrequencies.Text = ""
                     For intIndex = 1 To strFrequencies.Length - 1
-                        cmbCenterFrequencies.Items.Add(strFrequencies(intIndex).ToString.Replace("#", ""))
+                        cmbCenterFrequencies.Items.Add(strFrequencies(intIndex).Replace("#", ""))
                     Next
                 End If
                 cmbCenterFrequencies.SelectedIndex = 0
@@ -583,20 +581,20 @@ Public Class Winmor
 
     Private Sub cmbCenterFrequencies_TextChanged(sender As Object, e As System.EventArgs) Handles cmbCenterFrequencies.TextChanged, cmbCenterFrequencies.SelectedIndexChanged
 
-        Dim intKHz As Double
+        Dim dblKHz As Double
 
         ' Non-numeric text shows "---" and leaves Channel.Hertz unchanged.
         If Not IsNumeric(cmbCenterFrequencies.Text.Replace("w", "")) Then
             lblDialFrequency.Text = "---"
             Exit Sub
         End If
-        intKHz = cmbCenterFrequencies.Text.Replace("w", "")
-        If intKHz < 1800 Or intKHz > 54000 Then
+        dblKHz = cmbCenterFrequencies.Text.Replace("w", "")
+        If dblKHz < 1800 Or dblKHz > 54000 Then
             lblDialFrequency.Text = "---"
         Else
             ' The dial frequency is 1.5 kHz below the center. A center of 14100.0 kHz shows a dial
             ' of 14098.5 kHz.
-            lblDialFrequency.Text = "USB Dial Frequency: " & Format(intKHz - 1.5, "0.0 kHz")
+            lblDialFrequency.Text = "USB Dial Frequency: " & Format(dblKHz - 1.5, "0.0 kHz")
         End If
         Globals.WMCB.Channel.Hertz = KHzToHz(cmbCenterFrequencies.Text)
 
@@ -965,11 +963,11 @@ Public Class Winmor
                 If IO.File.Exists(strExecutionDirectory & "EmCommPMBOs.txt") Then
                     'Append the specialized EMCOMM sites
                     Dim strEMCOMMSites() As String = GetRMSList(strExecutionDirectory & "EmCommPMBOs.txt")
-                    Dim x As Integer = strRMSList.Length
+                    Dim intPublicSites As Integer = strRMSList.Length
                     ' EmComm sites are appended after the public sites. With 10 public and 3
                     ' EmComm entries, the array grows to 13 and the copy starts at index 10.
                     ReDim Preserve strRMSList(strRMSList.Length + strEMCOMMSites.Length - 1)
-                    Array.Copy(strEMCOMMSites, 0, strRMSList, x, strEMCOMMSites.Length)
+                    Array.Copy(strEMCOMMSites, 0, strRMSList, intPublicSites, strEMCOMMSites.Length)
                 End If
             Else
                 MsgBox("No PublicPMBOs.txt file!" & vbCr & "This is not an Error...there just aren't any WINMOR enabled PMBOs/RMSs yet!", MsgBoxStyle.Information, "No Public PMBO File")
@@ -1050,10 +1048,10 @@ Public Class Winmor
                 If Not IsNumeric(cmbCenterFrequencies.Text) Then
                     lblDialFrequency.Text = "---"
                 End If
-                Dim intKHz As Integer = KHzToHz(cmbCenterFrequencies.Text)
+                Dim intHertz As Integer = KHzToHz(cmbCenterFrequencies.Text)
                 ' An out-of-range saved frequency returns before the cursor is reset and before
                 ' the buttons are enabled. Later ticks skip this block.
-                If intKHz < 1800000 Or intKHz > 54000000 Then
+                If intHertz < 1800000 Or intHertz > 54000000 Then
                     tmrPoll.Start()
                     Exit Sub
                 End If

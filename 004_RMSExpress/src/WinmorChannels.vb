@@ -18,7 +18,7 @@ Public Class WinmorChannels
 
         ' Process center frequency
         Dim intLen As Integer
-        Dim lngCF As Integer
+        Dim intHertz As Integer
         Dim stcWMChannel As WMChannel
 
         ' The frequency text is cut at its first "w" (case-insensitive), so "14105.0W" is cut at
@@ -28,10 +28,10 @@ Public Class WinmorChannels
         If intLen = -1 Then
             intLen = strTemp.Length
         End If
-        lngCF = KHzToHz(strTemp.Substring(0, intLen))
+        intHertz = KHzToHz(strTemp.Substring(0, intLen))
 
         ' The bounds are in Hz, 1800 to 54000 kHz; 1800000 and 54000000 themselves pass.
-        If lngCF < 1800000 Or lngCF > 54000000 Then
+        If intHertz < 1800000 Or intHertz > 54000000 Then
             MsgBox("Center frequency must be greater than 1800 and less than 54000 KHz", MsgBoxStyle.Critical)
             cmbCenterFrequencies.Focus()
             Return
@@ -39,7 +39,7 @@ Public Class WinmorChannels
 
         stcWMChannel.Name = cmbWMChannelName.Text
         stcWMChannel.RemoteCallsign = cmbCallSigns.Text.Trim.ToUpper
-        stcWMChannel.Hertz = lngCF
+        stcWMChannel.Hertz = intHertz
         stcWMChannel.BusyHold = chkBusyHold.Checked
 
 
@@ -96,8 +96,8 @@ Public Class WinmorChannels
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
         ' Delete must run first, because AddChannel refuses a name that is still listed. A
         ' frequency that AddChannel would refuse is caught before, so the channel is kept.
-        Dim lngCF As Integer = KHzToHz(cmbCenterFrequencies.Text.Trim.ToLower.Split("w"c)(0))
-        If lngCF < 1800000 Or lngCF > 54000000 Then
+        Dim intHertz As Integer = KHzToHz(cmbCenterFrequencies.Text.Trim.ToLower.Split("w"c)(0))
+        If intHertz < 1800000 Or intHertz > 54000000 Then
             MsgBox("Center frequency must be greater than 1800 and less than 54000 KHz", MsgBoxStyle.Critical)
             cmbCenterFrequencies.Focus()
             Return
@@ -107,19 +107,19 @@ Public Class WinmorChannels
     End Sub
 
     Private Sub cmbCallsigns_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbCallSigns.SelectedIndexChanged
-        Dim i As Integer
-        Dim a() As String
-        Dim ii As Integer
-        For i = 0 To strSelectedMBOs.Length - 1
+        Dim intSite As Integer
+        Dim strFrequencies() As String
+        Dim intIndex As Integer
+        For intSite = 0 To strSelectedMBOs.Length - 1
             ' Each entry is "CALL,freq,freq...". Fields after the first comma fill the frequency
             ' list.
-            If strSelectedMBOs(i).StartsWith(cmbCallSigns.Text & ",") Then
-                a = strSelectedMBOs(i).Split(","c)
-                If a.Length > 1 Then
+            If strSelectedMBOs(intSite).StartsWith(cmbCallSigns.Text & ",") Then
+                strFrequencies = strSelectedMBOs(intSite).Split(","c)
+                If strFrequencies.Length > 1 Then
                     cmbCenterFrequencies.Items.Clear()
                     cmbCenterFrequencies.Text = ""
-                    For ii = 1 To a.Length - 1
-                        cmbCenterFrequencies.Items.Add(a(ii).ToString.Replace("#", ""))
+                    For intIndex = 1 To strFrequencies.Length - 1
+                        cmbCenterFrequencies.Items.Add(strFrequencies(intIndex).Replace("#", ""))
                     Next
                 End If
                 ' Retain the first entry in the combo box
