@@ -14,7 +14,7 @@ RUNNER=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.ex
 : > test-results.txt
 for tests in Autoupdate/tests/bin/Debug/net48/Autoupdate.Tests.dll \
              ViterbiEncoderLibrary/tests/bin/Debug/net48/ViterbiEncoderLibrary.Tests.dll \
-             004_RMSExpress/tests/bin/Debug/net48/RMSExpress.Tests.exe; do
+             RMSExpress/tests/bin/Debug/net48/RMSExpress.Tests.exe; do
     # A test folder that holds its own copy of the runner is run with it (the program under test
     # keeps its data beside the executable that runs it).
     runner="$(dirname "$tests")/xunit.console.exe"
