@@ -163,9 +163,6 @@ Public Class Main
         End Try
     End Sub
 
-    Private Function TimestampEx() As String
-        Return Format(DateTime.UtcNow, "yyyy/MM/dd HH:mm:ss")
-    End Function
     Private Sub WriteLog(ByVal strData As String)
         Dim objLogWriter As StreamWriter
         Dim strPath As String
