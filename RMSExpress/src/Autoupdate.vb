@@ -138,18 +138,18 @@ Public Class Autoupdate
 
         If strVersion = "" Then Return False
 
-        Dim strVB() As String = Application.ProductVersion.Split("."c)
-        Dim strV() As String = strVersion.Split("."c)
+        Dim strThisVersion() As String = Application.ProductVersion.Split("."c)
+        Dim strNewVersion() As String = strVersion.Split("."c)
         Dim i As Integer
         Dim blnIsNewVersion As Boolean
 
         Try
-            For i = 0 To strVB.Length - 1
+            For i = 0 To strThisVersion.Length - 1
 
-                If CInt(strV(i)) > CInt(strVB(i)) Then
+                If CInt(strNewVersion(i)) > CInt(strThisVersion(i)) Then
                     blnIsNewVersion = True
                     Exit For
-                ElseIf CInt(strV(i)) < CInt(strVB(i)) Then
+                ElseIf CInt(strNewVersion(i)) < CInt(strThisVersion(i)) Then
                     blnIsNewVersion = False
                     Exit For
                 End If

@@ -822,7 +822,7 @@ Public Class Message
           objEncoder.Attachments = Attachments
 
           If objEncoder.EncodeMime Then
-               Mime = String.Copy(objEncoder.Mime)
+               Mime = objEncoder.Mime
                objEncoder.Close()
                objEncoder = Nothing
                Return True

@@ -326,11 +326,9 @@ Public Class Telnet
         ' Send B2 Proposals for pending outbound messages
         Dim intMessageCount As Integer
         Dim intTotalBytes As Integer
-        Dim blnNeedAcknowledgement As Boolean
 
         intMessageCount = lstPendingOutboundMessages.Count
         intTotalBytes = 0
-        blnNeedAcknowledgement = False
         intCheckSum = 0
         intProposed = 0
 

@@ -151,10 +151,6 @@ Public Class Viterbi
         dblMetric(1, 0) = Log2(2 * dblConstDbl1 / (dblConstDbl1 + dblConstDbl0)) - dblBias
 
         For i = 1 To 255
-            If (i = 28) Then
-                i = i + 0
-            End If
-
             ' Probability mass of bin i, one quantization step wide, under a 1 symbol; the next
             ' pair does the same for a 0 symbol.
             dblNormLim = (((i - intOffset) + 0.5) / intAmp - 1) / dblSigmasq

@@ -57,7 +57,6 @@ Public Class WinmorSetup
                 KeyPTT(True)
                 System.Threading.Thread.Sleep(1000)
             End If
-            objDevice = New DeviceInformation
             strFile = WMGlobals.strWavDirectory & "2ToneTest.wav"
             cllPlaybackDevices.Reset()
             For Each objDevice In cllPlaybackDevices                       'Find the selected playback device by manually enuymerating
@@ -269,7 +268,6 @@ Public Class WinmorSetup
         Dim bytIn(95999) As Byte                                           'Data buffer (4 seconds of sample data)
         Dim i As Integer
         Dim objWaveTools As New WMWaveTools                                'Class to cranck an output sound file
-        Dim objModulate As WMModulate
 
         RadianIncrement = Math.PI / 4
         Radians = 0
@@ -302,8 +300,6 @@ Public Class WinmorSetup
                 Array.Copy(bytTwoTone, 0, bytIn, 256 * i, 256)      'dup the test tone waveform n times
             End If
         Next
-
-        objModulate = New WMModulate
 
         objWaveTools.WriteRIFFStream(WMGlobals.memWaveStream, 12000, 16, bytIn)
 
